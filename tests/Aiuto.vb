@@ -1,4 +1,5 @@
 ' Helpers of the tests: a data text loaded as the start loads it, and a clean state before each run.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Module Aiuto
     ''' Writes the text to a temporary file and loads it into TxtInp with the start's loader.
     Public Sub Carica(ByVal Dati As String, Optional ByVal Prog As String = "TELGEN", Optional ByVal Vers As String = "5.5")
