@@ -129,14 +129,15 @@ Partial Module ProCom
                 Case Is = "MNV1"
                     ' Dati layout is the point count, then one triplet per point, then VRd.
                     ' Example: NM = 2 reads the triplets from Dati(1..3) and Dati(4..6) and VRd
-                    ' from Dati(7). DatiMN(0, 0) keeps the count.
+                    ' from Dati(7). DatiMN(0, 0) keeps the count. The file gives N from tension to
+                    ' compression; the points are stored reversed, N ascending as the checks read them.
                     NM = DatiR(Dom).Dati(0)
-                    ReDim Res.DatiMN(1, NM)
+                    ReDim Res.DatiMN(1, NM), Res.RotCorU(NM)
                     Res.DatiMN(0, 0) = NM
                     For k = 1 To NM
-                        Res.DatiMN(0, k) = DatiR(Dom).Dati(3 * k - 2)
-                        Res.DatiMN(1, k) = DatiR(Dom).Dati(3 * k - 1)
-                        Res.RotCorU(k) = DatiR(Dom).Dati(3 * k)
+                        Res.DatiMN(0, NM + 1 - k) = DatiR(Dom).Dati(3 * k - 2)
+                        Res.DatiMN(1, NM + 1 - k) = DatiR(Dom).Dati(3 * k - 1)
+                        Res.RotCorU(NM + 1 - k) = DatiR(Dom).Dati(3 * k)
                     Next k
 
                     Res.VRd = DatiR(Dom).Dati(3 * NM + 1)
