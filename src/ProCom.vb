@@ -439,6 +439,11 @@ Partial Module ProCom
         Dim Coef As Double
         Dim AreaOld As Double
 
+        ' A curve in the negative direction is bilinearised as its mirror image.
+        If Vb(nPassi) < 0 Then
+            CalcoloAg_Bilin(MetBil, nPassi, Vb.Select(Function(V) -V).ToArray(), Dt.Select(Function(D) -D).ToArray(), Area, Vy, Dy, Kbil)
+            Vy = -Vy : Dy = -Dy : Exit Sub
+        End If
 
         Select Case MetBil
             Case 1

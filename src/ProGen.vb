@@ -62,10 +62,11 @@ Module ProGen
         Pnew = 0
         NPa = PO.Stato.Passo   ' numero di passi fatti
         For P = 1 To NPa
-            ' The target is the next multiple, (Pnew + 1)·DtAssegn, matched within an absolute
-            ' 0.001 in Dt units. It advances only on a match, so a step that passes a multiple
-            ' without landing on it leaves the same target for the steps that follow.
-            If Math.Abs(PO.Dt(P) - PO.Dt(0) - DtAssegn * (Pnew + 1)) < 0.001 Then
+            ' The target is the next multiple, (Pnew + 1)·DtAssegn, matched by the size of
+            ' Dt(P) - Dt(0) (either direction) within an absolute 0.001 in Dt units. It advances
+            ' only on a match, so a step that passes a multiple without landing on it leaves the
+            ' same target for the steps that follow.
+            If Math.Abs(Math.Abs(PO.Dt(P) - PO.Dt(0)) - DtAssegn * (Pnew + 1)) < 0.001 Then
                 Pnew = Pnew + 1
                 ' When P = Pnew nothing moves. Copying downward works because Pnew never exceeds
                 ' P.
@@ -490,16 +491,17 @@ Module ProGen
             If Stato.Cer1(A) >= 0 And Stato.Cer2(A) >= 0 Then
                 TipoAsta(A) = "P"
             ElseIf Stato.Cer1(A) >= 0 Then
-                ' Types M and M2 keep their type with KrMol(A, 1) set to 0. Any other type becomes
-                ' C1, the type OutputVbDt treats as already released at end 1.
+                ' Types M and M2 become M with KrMol(A, 1) set to 0 (M2 alone reads no spring at
+                ' end 1). Any other type becomes C1, the type OutputVbDt treats as already
+                ' released at end 1.
                 If TipoAsta_ini(A) = "M" Or TipoAsta_ini(A) = "M2" Then
-                    TipoAsta(A) = TipoAsta_ini(A) : KrMol(A, 1) = 0
+                    TipoAsta(A) = "M" : KrMol(A, 1) = 0
                 Else
                     TipoAsta(A) = "C1"
                 End If
             ElseIf Stato.Cer2(A) >= 0 Then
                 If TipoAsta_ini(A) = "M" Or TipoAsta_ini(A) = "M1" Then
-                    TipoAsta(A) = TipoAsta_ini(A) : KrMol(A, 2) = 0
+                    TipoAsta(A) = "M" : KrMol(A, 2) = 0
                 Else
                     TipoAsta(A) = "C2"
                 End If

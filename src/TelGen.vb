@@ -359,7 +359,7 @@ Module TelGen
 
                 ' SpoMax not reached with force control: the curve is continued by imposing
                 ' displacements on the last storey with the member states left as they are.
-                If Math.Abs(TelG.PO(ip).Dt(Ksp)) - TelG.PO(ip).Dt(0) < TelG.PO(ip).SpoMax Then
+                If Math.Abs(TelG.PO(ip).Dt(Ksp) - TelG.PO(ip).Dt(0)) + 0.00001 < TelG.PO(ip).SpoMax Then
                     Dim PPO As Double = TelG.PO(ip).PassoPO
                     Dim Sa As Double = Risposta(10.0#, .Spettro) * 9.81 * 2.533029591058445
                     EseguiCalcoloGen_DeterminaRisF_SpoAss(TelG.Traversi, CSng(Sa), TelG.PO(ip), CarFor, RisFor, F, MoltSpo, False, K)
@@ -623,7 +623,7 @@ Module TelGen
         PO.Vb(Passo) = PO.Vb(Passo - 1) + Vb * MoltF
         RisultatiFinePassoPO(TelG.Nodi, TelG.Aste, TelG.Traversi, TelG.X, TelG.Y, TelG.Estr, PO.CarV.CarAsta, MoltF, PO.Ris(Passo - 1), RisF, PO.Ris(Passo))
         PO.Dt(Passo) = PO.Ris(Passo).vx(NodoTop)
-        If PO.TipoPO = 2 Or PO.TipoPO = 3 Then PO.ag(Passo) = PO.ag(Passo - 1)
+        If PO.TipoPO = 2 Or PO.TipoPO = 3 Or PO.TipoPO = 4 Then PO.ag(Passo) = PO.ag(Passo - 1)
     End Sub
 
     ''' <summary>
