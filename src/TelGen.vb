@@ -253,6 +253,9 @@ Module TelGen
                 C = .CarV
                 F = TelG.FMod(0)
                 R = .Ris(0)
+                ' Step 0 needs the stiffness of the input frame, which a pushover before this one
+                ' may have left degraded.
+                CalcoloGen_1_MatRig(TelG, "", K)
                 CalcoloGen_2_Risol(Info, TelG, C, R, F, True, K)
                 If K <> 0 Then ER = True
                 .CarV = C
