@@ -402,8 +402,8 @@ Partial Module ProCom
     End Sub
 
     ''' <summary>
-    ''' Ag must already hold values on entry, because each one is divided in place. Mu here uses
-    ''' Dt(J) without subtracting Dt(0).
+    ''' Ag must already hold values on entry, because each one is divided in place. Mu is measured
+    ''' from Dt(0), as the bilinear's Dy is.
     ''' </summary>
     Sub CalcoloAg_4(ByVal Vb() As Double, ByVal Dt() As Double, ByVal T1 As Double, ByRef Ag() As Double, ByRef Vy() As Double, ByRef Dy() As Double, ByRef Mu() As Double)
 
@@ -421,7 +421,7 @@ Partial Module ProCom
         For J = 1 To JZ
             Area = Area + (Vb(J) + Vb(J - 1)) * (Dt(J) - Dt(J - 1)) / 2
             CalcoloAg_Bilin(2, J, Vb, Dt, Area, Vy(J), Dy(J), Keq)
-            Mu(J) = Dt(J) / Dy(J)
+            Mu(J) = (Dt(J) - Dt(0)) / Dy(J)
             ' Example: Mu = 1 gives 5 and a factor of 1. With T1 = 0.5 and Mu = 2, min(32.5, 6.65)
             ' gives 8.32, so AgAlVi = 0.775.
             Milieu = 5.0# + Min((65 * T1), 5.4 / T1 ^ 0.3) * (1 - 1 / Mu(J))

@@ -205,7 +205,9 @@ Public Class PushoverTests
             Vicini(0.0005, {P.Dt(1), P.Dt(2), P.Dt(5), P.Dt(6), P.Dt(7)}, -1.6204, -2.5131, -12.5258, -15.9221, -19.9977)
         Next
         Vicini(0.0001, TelG.PO(1).ag.Skip(1), 0.39019, 0.52126, 0.68235, 1.0065, 1.1704, 1.1704, 1.32767)
-        Vicini(0.0001, TelG.PO(2).ag.Skip(1), 0.38979, 0.59557, 0.8769, 1.23436, 1.37281, 1.47559, 1.69107)
+        Vicini(0.0001, TelG.PO(2).ag.Skip(1), 0.39019, 0.5958, 0.87699, 1.23445, 1.37291, 1.47564, 1.69112)
+        ' up to the first hinge mu = 1 (measured from Dt(0)), so D-DAP gives the DAP value
+        Assert.Equal(TelG.PO(1).ag(1), TelG.PO(2).ag(1), 0.000001)
         Assert.True(HaRiga(TxtOut, "snr    4-1  snr    4-2"))
     End Sub
 
