@@ -417,7 +417,8 @@ Module TelGen
                     Dim dve As Double = RisFor.vx(Ntop)
                     Dim Vb As Double = RisFor.Vb
                     If .TipoPO = 1 Then
-                        CalcoloAg(.MetVal, .MetBil, TelG.Traversi, .Vb, .Dt, FB, Vb, dve, .Spettro, .Ris(1).ForPia, .Mas, .ag, .Vy, .Dy, .Mu)
+                        ' Masses as the modal analysis takes them (divided by 10 outside SI).
+                        CalcoloAg(.MetVal, .MetBil, TelG.Traversi, .Vb, .Dt, FB, Vb, dve, .Spettro, .Ris(1).ForPia, If(Info.SistInt, .Mas, .Mas.Select(Function(X) X / 10.0#).ToArray()), .ag, .Vy, .Dy, .Mu)
                     ElseIf .TipoPO = 4 Then
                         CalcoloAg_4(.Vb, .Dt, FB, .ag, .Vy, .Dy, .Mu)
                     End If

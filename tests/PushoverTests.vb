@@ -76,6 +76,18 @@ Public Class PushoverTests
         Assert.True(HaRiga(T(1), "Fpia", "279.643", "559.287"))
     End Sub
 
+    ' The same frame in technical units (t, m; E = 300000 kg/cm2, 1 t at the top, 20 t of mass
+    ' taken /10 as in the modal analysis): the curve is the SI one /10 and ag is the same.
+    ' Freeman's method with the EC8 bilinear: T* = 2 pi sqrt(2 / 5592.87) = 0.118817 s, eta at
+    ' mu = 1 = 0.99613, ag = 0.25 Dt / (eta Se(T*) g T*^2 / 4 pi^2).
+    <Fact>
+    Public Sub Tipo1InUnitaTecniche()
+        Esegui(("""TELGEN 5.5"" ""portale"" 4 3 1  1 2" & vbLf & Geo & "T 1 3 1  T 2 4 1  T 3 4 2" & vbLf).
+               Replace("SISINT  30000", "SISTEC  300000") & Po("1 11 0 5 0 10", "1 3 1").Replace("-20", "-2"))
+        Curva(TelG.PO(1), 1, 27.9643, 5, 1.05483)
+        Curva(TelG.PO(1), 2, 55.9287, 10, 2.10967)
+    End Sub
+
     ' Type 2 (modal adaptive, 2 modes, SRSS with the sign of the main mode): the force pattern of
     ' each stage comes from the modes of the degraded frame; ag grows by ag,ref times the step's
     ' multiplier of the spectral response.
