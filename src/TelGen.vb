@@ -253,6 +253,9 @@ Module TelGen
                 C = .CarV
                 F = TelG.FMod(0)
                 R = .Ris(0)
+                ' Step 0 needs the stiffness of the input frame, which a pushover before this one
+                ' may have left degraded.
+                CalcoloGen_1_MatRig(TelG, "", K)
                 CalcoloGen_2_Risol(Info, TelG, C, R, F, True, K)
                 If K <> 0 Then ER = True
                 .CarV = C
@@ -359,7 +362,7 @@ Module TelGen
 
                 ' SpoMax not reached with force control: the curve is continued by imposing
                 ' displacements on the last storey with the member states left as they are.
-                If Math.Abs(TelG.PO(ip).Dt(Ksp)) - TelG.PO(ip).Dt(0) < TelG.PO(ip).SpoMax Then
+                If Math.Abs(TelG.PO(ip).Dt(Ksp) - TelG.PO(ip).Dt(0)) + 0.00001 < TelG.PO(ip).SpoMax Then
                     Dim PPO As Double = TelG.PO(ip).PassoPO
                     Dim Sa As Double = Risposta(10.0#, .Spettro) * 9.81 * 2.533029591058445
                     EseguiCalcoloGen_DeterminaRisF_SpoAss(TelG.Traversi, CSng(Sa), TelG.PO(ip), CarFor, RisFor, F, MoltSpo, False, K)
@@ -414,7 +417,8 @@ Module TelGen
                     Dim dve As Double = RisFor.vx(Ntop)
                     Dim Vb As Double = RisFor.Vb
                     If .TipoPO = 1 Then
-                        CalcoloAg(.MetVal, .MetBil, TelG.Traversi, .Vb, .Dt, FB, Vb, dve, .Spettro, .Ris(1).ForPia, .Mas, .ag, .Vy, .Dy, .Mu)
+                        ' Masses as the modal analysis takes them (divided by 10 outside SI).
+                        CalcoloAg(.MetVal, .MetBil, TelG.Traversi, .Vb, .Dt, FB, Vb, dve, .Spettro, .Ris(1).ForPia, If(Info.SistInt, .Mas, .Mas.Select(Function(X) X / 10.0#).ToArray()), .ag, .Vy, .Dy, .Mu)
                     ElseIf .TipoPO = 4 Then
                         CalcoloAg_4(.Vb, .Dt, FB, .ag, .Vy, .Dy, .Mu)
                     End If
@@ -623,7 +627,7 @@ Module TelGen
         PO.Vb(Passo) = PO.Vb(Passo - 1) + Vb * MoltF
         RisultatiFinePassoPO(TelG.Nodi, TelG.Aste, TelG.Traversi, TelG.X, TelG.Y, TelG.Estr, PO.CarV.CarAsta, MoltF, PO.Ris(Passo - 1), RisF, PO.Ris(Passo))
         PO.Dt(Passo) = PO.Ris(Passo).vx(NodoTop)
-        If PO.TipoPO = 2 Or PO.TipoPO = 3 Then PO.ag(Passo) = PO.ag(Passo - 1)
+        If PO.TipoPO = 2 Or PO.TipoPO = 3 Or PO.TipoPO = 4 Then PO.ag(Passo) = PO.ag(Passo - 1)
     End Sub
 
     ''' <summary>
