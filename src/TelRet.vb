@@ -166,6 +166,9 @@ Module TelRet
         ConverteGeomRet(nPianit, nPilas, TelR.Wnkl, TelR.TraRig, Info.DefEst, TelR.DL, TelR.H, TelR.NB, TelR.NR, TelR.NF, TelR.BF, TelR.KF, TelR.TrRigTra, TelR.TrRigPil, TelR.TrRigFon, TelR.DomB, TelR.DomR, DomRes.nDom, SezCorr.A, SezCorr.I,
                          TelG.Nodi, TelG.Aste, TelG.Traversi, TelG.X, TelG.Y, TelG.V, TelG.NI, TelG.NodTrav, TelG.TipoAsta, TelG.Estr, TelG.NT, TelG.B, TelG.K, TelG.TrRig, TelG.Dom)
 
+        ' the converted frame has rigid ends wherever the rectangular one has them
+        TelG.TraRig = (TelR.TraRig <> 0)
+
         ' ConverteGeomRet writes back the actual traverse count. All later load and mass arrays
         ' are sized with this value, not with the estimate above.
         NTrav = TelG.Traversi

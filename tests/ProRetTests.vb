@@ -2,10 +2,10 @@
 Public Class ProRetTests
 
     ' 3 column lines (pillars 11 12 13), 2 floors (top storey 3 m, ground storey 4 m), spans 5 and
-    ' 6 m, fixed base, inextensible columns. Section 2 is null (A = I = 0), section 3 a link
-    ' (I = 0). Floor 2: beam 11-12, null beam 12-13, column 13 null, so node (3,2) is isolated.
+    ' 6 m, fixed base, inextensible columns (no -defest). Section 2 is null (A = I = 0), section 3 a
+    ' link (I = 0). Floor 2: beam 11-12, null beam 12-13, column 13 null, so node (3,2) is isolated.
     Private Const Telaio As String =
-        """TELRET 5.5"" ""prova"" 3 2  1 3  0 0 0  11 12 13  3 4  5 6  SISINT  30000 0.2" & vbLf &
+        """TELRET 5.5"" ""prova"" 3 2  1 3  0 0  11 12 13  3 4  5 6  SISINT  30000 0.2" & vbLf &
         "R 0.3 0.5 1   G 0 0 0 nulla 1   G 0.1 0.08 0 biella 1" & vbLf &
         "1 2  1 1 2   1 1  1 3 1" & vbLf &
         """carichi"" FO  1 0 1 1  -10 0 -20 -30  0 -5 0 0 0 -7  8 4" & vbLf &
@@ -56,10 +56,10 @@ Public Class ProRetTests
     End Sub
 
     ' 2 lines, 1 floor, per-line heights, Winkler foundation with a 1 m left overhang and no right
-    ' one (length 0), rigid ends everywhere (TraRig = 2), extensible columns.
+    ' one (length 0), rigid ends everywhere (TraRig = 2); on Winkler soil the columns stay extensible.
     <Fact>
     Public Sub ConversioneSuSuoloAllaWinkler()
-        Assert.False(Leggi("""TELRET 5.5"" ""w"" 2 1  1 1  1 1 2  1 2  VAR 3 3.5  1 6 0  30000 0.2  R 0.3 0.5 1" & vbLf &
+        Assert.False(Leggi("""TELRET 5.5"" ""w"" 2 1  1 1  1 2  1 2  VAR 3 3.5  1 6 0  30000 0.2  R 0.3 0.5 1" & vbLf &
                            "1 0.1 0.2   1 0 0.3  1 0.4 0   1 1.2 30 0.05 0   1 1.2 30 0 0   1 1.2 30 0 0" & vbLf &
                            """c"" FO  1 1 0 0  -10 -3 -4 0  2 0  0 0 1.5 0"))
         Dim G As TelaioGen = TelCorr
