@@ -63,17 +63,17 @@ Module ProRet
     '============================================================================================
     Public Sub InputIndRet2(ByRef tInp As Testo, ByRef tEco As Testo, ByVal Vers As String, ByRef DefEst As Boolean, ByRef Wnkl As Boolean, ByRef TraRig As Short, ByRef ER As Integer)
         '============================================================================================
-        ' deformazione estensionale dei pilastri (1 = considerata), travi di fondazione su suolo
-        ' alla Winkler (1 = si), tratti rigidi (0 assenti, 1 travi e pilastri, 2 anche fondazione)
-        Dim IDef As Integer, IWnk As Integer
-        IDef = Val(InpOut.PrelevaStringa(tInp, ER)) : IWnk = Val(InpOut.PrelevaStringa(tInp, ER))
-        TraRig = Val(InpOut.PrelevaStringa(tInp, ER))
-        DefEst = (IDef = 1) : Wnkl = (IWnk = 1)
+        ' travi di fondazione su suolo alla Winkler (1 = si), tratti rigidi (0 assenti, 1 travi e
+        ' pilastri, 2 anche fondazione); la deformazione estensionale dei pilastri non e' un dato
+        ' (opzione -defest): DefEst resta come l'ha posto l'avvio
+        Dim IWnk As Integer
+        IWnk = Val(InpOut.PrelevaStringa(tInp, ER)) : TraRig = Val(InpOut.PrelevaStringa(tInp, ER))
+        Wnkl = (IWnk = 1)
         Call Tel2016.EcoDati(tEco, "'--- deformazione estensionale dei pilastri: " & If(DefEst, "considerata", "trascurata"), ER)
         Call Tel2016.EcoDati(tEco, "'--- travi di fondazione su suolo alla Winkler: " & If(Wnkl, "si", "no"), ER)
         Call Tel2016.EcoDati(tEco, "'--- tratti rigidi: " & Choose(TraRig + 1, "assenti", "travi e pilastri", "travi, pilastri e travi di fondazione"), ER)
-        If IDef < 0 Or IDef > 1 Or IWnk < 0 Or IWnk > 1 Or TraRig < 0 Or TraRig > 2 Then
-            ErroreRet("indici di deformazione estensionale, suolo alla Winkler o tratti rigidi non ammissibili", ER)
+        If IWnk < 0 Or IWnk > 1 Or TraRig < 0 Or TraRig > 2 Then
+            ErroreRet("indici di suolo alla Winkler o tratti rigidi non ammissibili", ER)
         End If
     End Sub
     '============================================================================================

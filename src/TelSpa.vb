@@ -265,6 +265,8 @@ Module TelSpa
                                          TelG.V,
                                          TelG.NI, TelG.NodTrav, TelG.TipoAsta, TelG.Estr, TelG.NT, TelG.B, TelG.K, TelG.TrRig,
                                          TelG.Dom)
+                    ' il telaio convertito ha tratti rigidi dove li ha il telaio a maglie rettangolari
+                    TelG.TraRig = (TelR.TraRig <> 0)
 
                     ' attribuzione dei domini di resistenza alle aste del graticcio
                     Call AssegnaDomini(TelG.Aste, TelG.Dom, DomRes.DatiR, TelG.Res1, TelG.Res2)
