@@ -2685,11 +2685,11 @@ ProssimoPilGen:
                         Else
 
                             If TelS.TipoTel(J) = "G" Then
-                                StampaRisultTelG(TxtOut, TelS.TipoTel(C), TelG, SovrRr, WnkTempMod, RignoVirtMod,
+                                StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod,
                                                  False)
                             ElseIf TelS.TipoTel(J) = "R" Then
                                 Ris = TelR.FMod(C).Rmod(M)
-                                StampaRisultTelR(TxtOut, TelS.TipoTel(C), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                                StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
                             End If
                         End If
 
@@ -2703,7 +2703,7 @@ ProssimoPilGen:
                     AggiungiRiga(TxtOut, "TELAIO N. " & J & " - inviluppo dei modi")
 
                     If TelS.TipoTel(J) = "G" Then
-                        StampaRisultTelG(TxtOut, TelS.TipoTel(C), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
+                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
                         ' rimozione delle azioni sui vincoli mutui dall'inviluppo
                         Dim i2 As Short
                         Dim fTrovato As Boolean = False
@@ -2722,7 +2722,7 @@ ProssimoPilGen:
                             ReDim Preserve TxtOut.a(TxtOut.NumRighe)
                         End If
                     ElseIf TelS.TipoTel(J) = "R" Then
-                        StampaRisultTelR(TxtOut, TelS.TipoTel(C), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
                     End If
 
                 Next J
