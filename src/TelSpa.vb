@@ -2205,7 +2205,7 @@ ProssimoPilGen:
         Next K
 
         For K = Ntr + 1 To Nlat
-            B = CorNoGra(K - Ntr) + 3 * Ntr
+            B = CorNoGra(K - Ntr) + 3 * PSZ
             Rt(K) = Rs(B)
         Next K
 
