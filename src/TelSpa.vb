@@ -1067,7 +1067,7 @@ Module TelSpa
 
                     For Md = 1 To nMod
 
-                        ReDim RisG.ForPia(Nlat), RisG.SpAs(Ntr), RisG.SpRe(Ntr), RisG.AzSquil(N, 3), RisG.R(NL)
+                        ReDim RisG.ForPia(Nlat), RisG.TagPia(Nlat), RisG.SpAs(Ntr), RisG.SpRe(Ntr), RisG.AzSquil(N, 3), RisG.R(NL)
                         ReDim RisG.M1(T), RisG.M2(T), RisG.V1(T), RisG.V2(T), RisG.N1(T), RisG.N2(T)
                         ReDim RisG.fi1(T), RisG.fi2(T), RisG.Delta(T), RisG.RigTrasl(T)
                         ReDim RisG.vx(N), RisG.vy(N), RisG.rot(N)
