@@ -1582,11 +1582,11 @@ ProssimoPilGen:
                 Kss(Z1, P1) = Kss(Z1, P1) + A
                 Kss(Z2, P2) = Kss(Z2, P2) + D
                 Kss(Z3, P3) = Kss(Z3, P3) + F
-                ' With NoRotImp set, only the three diagonal couplings are added, so x, y and
-                ' rotation stay uncoupled. The rotation diagonal still receives F.
+                Kss(Z1, P2) = Kss(Z1, P2) + B
+                Kss(Z2, P1) = Kss(Z2, P1) + B
+                ' With NoRotImp set, the rotation is not coupled with x and y (a frame at an
+                ' angle still couples x with y). The rotation diagonal still receives F.
                 If NoRotImp = False Then
-                    Kss(Z1, P2) = Kss(Z1, P2) + B
-                    Kss(Z2, P1) = Kss(Z2, P1) + B
                     Kss(Z1, P3) = Kss(Z1, P3) + CC
                     Kss(Z3, P1) = Kss(Z3, P1) + CC
                     Kss(Z2, P3) = Kss(Z2, P3) + E
