@@ -648,6 +648,7 @@ Module TelSpa
                     "ERRORE 6 in TriangK2 - valore 0 nella diagonale principale di KTT (lo schema è labile)",
                     MsgBoxStyle.OkOnly)
             End If
+            If ErCod > 1 Then ER = True : Exit Sub
 
             ' Mirrors the upper triangle of KTT into the lower one. FormaMatSpa reads KTT(Z,
             ' P) for every pair, and Squilibri_2 multiplies by the whole of KTT.
@@ -1004,6 +1005,7 @@ Module TelSpa
                                      FModS.EigVet,
                                      FModS.T, FModS.Part, FModS.MasMod, FModS.Forze,
                                      RapMod, ER)
+                If ER = True Then Exit Sub
                 For Md = 1 To nMod
                     ' Omega is the square root of EigVal; a negative EigVal would give NaN.
                     FModS.Omega(Md) = System.Math.Sqrt(FModS.EigVal(Md))
