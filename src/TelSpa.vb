@@ -513,7 +513,7 @@ Module TelSpa
         Dim TR, fc As Integer
         Dim ErCod As Integer = 0
         Dim TelG As TelaioGen
-        Dim Numer() As Integer
+        Dim Numer(), PiPiano() As Integer
         Dim Neta(), Rp() As Double
         Dim TMp(,), TMp2(,) As Double
         Dim CarS As CarSpa
@@ -1162,7 +1162,11 @@ Module TelSpa
             ' by several frames sums their contributions.
             For Z = 1 To TZ
                 If TelS.TipoTel(Z) = "R" Then
-                    AggiungiRisRet_inTab(TelS.Alfa(Z), TelS.TelR(Z).Piani, TelS.TelG(Z).PI,
+                    ' impalcato di ogni piano: quello del primo traverso del piano (i traversi del
+                    ' telaio convertito sono numerati dal basso; un piano puo' averne piu' d'uno)
+                    NZ = TelS.TelR(Z).Pilastri : ReDim PiPiano(TelS.TelR(Z).Piani)
+                    For i = TelS.TelG(Z).Traversi To 1 Step -1 : PiPiano((TelS.TelG(Z).NodTrav(i) - NZ - 3) \ NZ + 1) = TelS.TelG(Z).PI(i) : Next i
+                    AggiungiRisRet_inTab(TelS.Alfa(Z), TelS.TelR(Z).Piani, PiPiano,
                                          TelS.TelR(Z).Pilastri, TelS.TelR(Z).NP, TelS.nPilSpa,
                                          TelS.NumerPil,
                                          TelS.TelR(Z).Ris(IC), TelS.TabPil(IC))
