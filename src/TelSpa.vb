@@ -1264,7 +1264,7 @@ Module TelSpa
             ' inizio porzione di codice che tiene conto della necessità di ottenere
             ' porzioni di forza per pilastro in corrispondenza delle forze applicate
             ' ad un traverso
-            IndCol = SA(A).Livello
+            IndCol = PI(SA(A).Livello)
             ' Values are added rather than assigned because TabPil may already hold other
             ' frames' contributions.
             TabPil.MPx(IndPil, IndCol) = TabPil.MPx(IndPil, IndCol) + Ris.M1(A) * st
