@@ -970,6 +970,8 @@ Module TelSpa
             Else
                 ' calcolo modale dello schema spaziale
                 nMod = CarS.nMod : CarS.MoAn = True
+                ' masse divise per 10 fuori dal sistema internazionale, come in TELGEN
+                If Not Info.SistInt Then CarS.Mas = CarS.Mas.Select(Function(Ma) Ma / 10).ToArray() : CarS.MassaTot = CarS.MassaTot / 10
                 ReDim FModS.EigVal(VNT), FModS.EigVet(VNT, VNT), FModS.T(nMod),
                       FModS.Beta(nMod),
                       FModS.Omega(nMod)
