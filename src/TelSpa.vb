@@ -265,6 +265,8 @@ Module TelSpa
                                          TelG.V,
                                          TelG.NI, TelG.NodTrav, TelG.TipoAsta, TelG.Estr, TelG.NT, TelG.B, TelG.K, TelG.TrRig,
                                          TelG.Dom)
+                    ' il telaio convertito ha tratti rigidi dove li ha il telaio a maglie rettangolari
+                    TelG.TraRig = (TelR.TraRig <> 0)
 
                     ' attribuzione dei domini di resistenza alle aste del graticcio
                     Call AssegnaDomini(TelG.Aste, TelG.Dom, DomRes.DatiR, TelG.Res1, TelG.Res2)
@@ -511,7 +513,7 @@ Module TelSpa
         Dim TR, fc As Integer
         Dim ErCod As Integer = 0
         Dim TelG As TelaioGen
-        Dim Numer() As Integer
+        Dim Numer(), PiPiano() As Integer
         Dim Neta(), Rp() As Double
         Dim TMp(,), TMp2(,) As Double
         Dim CarS As CarSpa
@@ -646,6 +648,7 @@ Module TelSpa
                     "ERRORE 6 in TriangK2 - valore 0 nella diagonale principale di KTT (lo schema è labile)",
                     MsgBoxStyle.OkOnly)
             End If
+            If ErCod > 1 Then ER = True : Exit Sub
 
             ' Mirrors the upper triangle of KTT into the lower one. FormaMatSpa reads KTT(Z,
             ' P) for every pair, and Squilibri_2 multiplies by the whole of KTT.
@@ -967,6 +970,8 @@ Module TelSpa
             Else
                 ' calcolo modale dello schema spaziale
                 nMod = CarS.nMod : CarS.MoAn = True
+                ' masse divise per 10 fuori dal sistema internazionale, come in TELGEN
+                If Not Info.SistInt Then CarS.Mas = CarS.Mas.Select(Function(Ma) Ma / 10).ToArray() : CarS.MassaTot = CarS.MassaTot / 10
                 ReDim FModS.EigVal(VNT), FModS.EigVet(VNT, VNT), FModS.T(nMod),
                       FModS.Beta(nMod),
                       FModS.Omega(nMod)
@@ -1002,6 +1007,7 @@ Module TelSpa
                                      FModS.EigVet,
                                      FModS.T, FModS.Part, FModS.MasMod, FModS.Forze,
                                      RapMod, ER)
+                If ER = True Then Exit Sub
                 For Md = 1 To nMod
                     ' Omega is the square root of EigVal; a negative EigVal would give NaN.
                     FModS.Omega(Md) = System.Math.Sqrt(FModS.EigVal(Md))
@@ -1065,7 +1071,7 @@ Module TelSpa
 
                     For Md = 1 To nMod
 
-                        ReDim RisG.ForPia(Nlat), RisG.SpAs(Ntr), RisG.SpRe(Ntr), RisG.AzSquil(N, 3), RisG.R(NL)
+                        ReDim RisG.ForPia(Nlat), RisG.TagPia(Nlat), RisG.SpAs(Ntr), RisG.SpRe(Ntr), RisG.AzSquil(N, 3), RisG.R(NL)
                         ReDim RisG.M1(T), RisG.M2(T), RisG.V1(T), RisG.V2(T), RisG.N1(T), RisG.N2(T)
                         ReDim RisG.fi1(T), RisG.fi2(T), RisG.Delta(T), RisG.RigTrasl(T)
                         ReDim RisG.vx(N), RisG.vy(N), RisG.rot(N)
@@ -1158,7 +1164,11 @@ Module TelSpa
             ' by several frames sums their contributions.
             For Z = 1 To TZ
                 If TelS.TipoTel(Z) = "R" Then
-                    AggiungiRisRet_inTab(TelS.Alfa(Z), TelS.TelR(Z).Piani, TelS.TelG(Z).PI,
+                    ' impalcato di ogni piano: quello del primo traverso del piano (i traversi del
+                    ' telaio convertito sono numerati dal basso; un piano puo' averne piu' d'uno)
+                    NZ = TelS.TelR(Z).Pilastri : ReDim PiPiano(TelS.TelR(Z).Piani)
+                    For i = TelS.TelG(Z).Traversi To 1 Step -1 : PiPiano((TelS.TelG(Z).NodTrav(i) - NZ - 3) \ NZ + 1) = TelS.TelG(Z).PI(i) : Next i
+                    AggiungiRisRet_inTab(TelS.Alfa(Z), TelS.TelR(Z).Piani, PiPiano,
                                          TelS.TelR(Z).Pilastri, TelS.TelR(Z).NP, TelS.nPilSpa,
                                          TelS.NumerPil,
                                          TelS.TelR(Z).Ris(IC), TelS.TabPil(IC))
@@ -1256,7 +1266,7 @@ Module TelSpa
             ' inizio porzione di codice che tiene conto della necessità di ottenere
             ' porzioni di forza per pilastro in corrispondenza delle forze applicate
             ' ad un traverso
-            IndCol = SA(A).Livello
+            IndCol = PI(SA(A).Livello)
             ' Values are added rather than assigned because TabPil may already hold other
             ' frames' contributions.
             TabPil.MPx(IndPil, IndCol) = TabPil.MPx(IndPil, IndCol) + Ris.M1(A) * st
@@ -1580,11 +1590,11 @@ ProssimoPilGen:
                 Kss(Z1, P1) = Kss(Z1, P1) + A
                 Kss(Z2, P2) = Kss(Z2, P2) + D
                 Kss(Z3, P3) = Kss(Z3, P3) + F
-                ' With NoRotImp set, only the three diagonal couplings are added, so x, y and
-                ' rotation stay uncoupled. The rotation diagonal still receives F.
+                Kss(Z1, P2) = Kss(Z1, P2) + B
+                Kss(Z2, P1) = Kss(Z2, P1) + B
+                ' With NoRotImp set, the rotation is not coupled with x and y (a frame at an
+                ' angle still couples x with y). The rotation diagonal still receives F.
                 If NoRotImp = False Then
-                    Kss(Z1, P2) = Kss(Z1, P2) + B
-                    Kss(Z2, P1) = Kss(Z2, P1) + B
                     Kss(Z1, P3) = Kss(Z1, P3) + CC
                     Kss(Z3, P1) = Kss(Z3, P1) + CC
                     Kss(Z2, P3) = Kss(Z2, P3) + E
@@ -2203,7 +2213,7 @@ ProssimoPilGen:
         Next K
 
         For K = Ntr + 1 To Nlat
-            B = CorNoGra(K - Ntr) + 3 * Ntr
+            B = CorNoGra(K - Ntr) + 3 * PSZ
             Rt(K) = Rs(B)
         Next K
 
@@ -2683,11 +2693,11 @@ ProssimoPilGen:
                         Else
 
                             If TelS.TipoTel(J) = "G" Then
-                                StampaRisultTelG(TxtOut, TelS.TipoTel(C), TelG, SovrRr, WnkTempMod, RignoVirtMod,
+                                StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod,
                                                  False)
                             ElseIf TelS.TipoTel(J) = "R" Then
                                 Ris = TelR.FMod(C).Rmod(M)
-                                StampaRisultTelR(TxtOut, TelS.TipoTel(C), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                                StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
                             End If
                         End If
 
@@ -2701,7 +2711,7 @@ ProssimoPilGen:
                     AggiungiRiga(TxtOut, "TELAIO N. " & J & " - inviluppo dei modi")
 
                     If TelS.TipoTel(J) = "G" Then
-                        StampaRisultTelG(TxtOut, TelS.TipoTel(C), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
+                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
                         ' rimozione delle azioni sui vincoli mutui dall'inviluppo
                         Dim i2 As Short
                         Dim fTrovato As Boolean = False
@@ -2720,7 +2730,7 @@ ProssimoPilGen:
                             ReDim Preserve TxtOut.a(TxtOut.NumRighe)
                         End If
                     ElseIf TelS.TipoTel(J) = "R" Then
-                        StampaRisultTelR(TxtOut, TelS.TipoTel(C), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
                     End If
 
                 Next J
