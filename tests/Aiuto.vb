@@ -6,6 +6,9 @@ Module Aiuto
         Dim F As String = IO.Path.GetTempFileName()
         IO.File.WriteAllText(F, Dati)
         InpOut.ResetTesto(TxtInp) : InpOut.ResetTesto(TxtEco) : InpOut.ResetTesto(TxtOut)
+        TxtAST = Nothing : TxtPIL = Nothing : TxtRIG = Nothing : TxtSPI = Nothing
+        TxtSPN = Nothing : TxtSPO = Nothing : TxtTAB = Nothing : TxtTRA = Nothing
+        TxtAstPO = Nothing : TxtSpnPO = Nothing : TxtSpoPO = Nothing
         InpOut.LeggiDati(F, TxtInp.a, TxtInp.NumRighe)
         IO.File.Delete(F)
         Info = New InformazioniPerEsecuzione With {.Prog = Prog, .Vers = Vers, .FI = "prova.dat"}
