@@ -45,16 +45,9 @@ Module Asta
                      ByVal Lun As Double, ByRef Ld(,) As Double, ByRef Kg(,) As Double)
         '============================================================================================
         ' Hinge at end 1 (TipCer 1), at end 2 (2) or at both (3): the other end keeps 3EI/L, P
-        ' keeps only EA/L.
+        ' keeps only EA/L (KgCerTag without shear deformation).
         '============================================================================================
-        Dim Kl(6, 6) As Double, r#
-        r = 3 * E * Iner / Lun
-        Select Case TipCer
-            Case 1 : Locale(E * A / Lun, 0.0#, 0.0#, r, Lun, Kl)
-            Case 2 : Locale(E * A / Lun, r, 0.0#, 0.0#, Lun, Kl)
-            Case Else : Locale(E * A / Lun, 0.0#, 0.0#, 0.0#, Lun, Kl)
-        End Select
-        Globale(Kl, 0.0#, 0.0#, Ld, Kg)
+        KgCerTag(TipCer, E, 1.0#, 0.0#, A, Iner, Lun, Ld, Kg)
     End Sub
     '============================================================================================
     Public Sub KgCerTag(ByVal TipCer As Integer, ByVal E As Double, ByVal G As Double, ByVal It As Double,
