@@ -955,8 +955,8 @@ Module TelGen
             If CG.TipoAna = 1 Then
                 R = TelG.Ris(I)
                 With R
-                    If NumT > 0 Then OutputSpoOriz(TxtOut, True, NumT, .SpAs, .SpRe)
-                    OutputRisGen(TxtOut, Info.SistInt, NumN, NumAS, NumT, TelG.Carp, TelG.SA, DomRes.nDom, TelG.Nlat, TelG.V, TelG.KV, TelG.NI, TelG.PI, TelG.N, .R, .vx, .vy, .rot, .M1, .M2, .V1, .V2, .N1, .N2, .M1chk, .M2chk, .V1chk, .V2chk, .N1chk, .N2chk, .AzSquil, .AzVel, .AzVfix, False)
+                    If TelG.Ntr > 0 Then OutputSpoOriz(TxtOut, True, TelG.Ntr, .SpAs, .SpRe)
+                    OutputRisGen(TxtOut, Info.SistInt, NumN, NumAS, TelG.Ntr, TelG.Carp, TelG.SA, DomRes.nDom, TelG.Nlat, TelG.V, TelG.KV, TelG.NI, TelG.PI, TelG.N, .R, .vx, .vy, .rot, .M1, .M2, .V1, .V2, .N1, .N2, .M1chk, .M2chk, .V1chk, .V2chk, .N1chk, .N2chk, .AzSquil, .AzVel, .AzVfix, False)
                     'Stampa degli azionamenti presenti nei nodi se definiti come azionati o vincolati al loro baricentro
                     OutputIpotesiGen(TxtOut, Info.DefTag, TelG.Wnkl)
                 End With

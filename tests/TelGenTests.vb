@@ -261,4 +261,16 @@ Public Class TelGenTests
         Assert.True(HaRiga(TxtSPO, "Traverso", "CondCar  3"))
         Assert.True(HaRiga(TxtSPO, "   1                   0.179       1.000"))
     End Sub
+    '============================================================================================
+    ' A traverse holding a node fixed in x has no unknown: the report numbers the free traverses
+    ' by their unknown, as the node table does (2 traverses, Ntr = 1).
+    <Fact>
+    Public Sub TraversoConNodoFissoInX()
+        Esegui(Split(DuePiani, """sisma""")(0).Replace("6 3 000", "6 3 100") & """o"" FO 1 0 1  5 10 0 0  5 0 -20")
+        Assert.Equal(1, TelG.Ntr)
+        Dim R As RisultatiGen = TelG.Ris(1)
+        Circa(0, R.vx(3)) : Circa(0, R.vx(4)) : Circa(0.229, R.vx(5)) : Circa(15.06, R.M1(1))
+        Assert.True(HaRiga(TxtOut, "    1             0.229            0.229"))
+        Assert.True(HaRiga(TxtOut, "    1        5      13.65     6     -13.65"))
+    End Sub
 End Class
