@@ -168,6 +168,7 @@ Module TelGen
         If K <> 0 Then
             If K = 5 Then MsgBox("ERRORE 5 in TriangK2 - valore 0 nella diagonale principale di KAA (lo schema è labile)")
             Stop
+            ER = True : Exit Sub
         End If
         ReDim TelG.FMod(TelG.nCar), TelG.Ris(TelG.nCar)
         For I = 1 To TelG.nCar

@@ -273,4 +273,15 @@ Public Class TelGenTests
         Assert.True(HaRiga(TxtOut, "    1             0.229            0.229"))
         Assert.True(HaRiga(TxtOut, "    1        5      13.65     6     -13.65"))
     End Sub
+    ' A labile frame (hinged columns, no lateral stiffness: a zero pivot in KTT) stops the
+    ' calculation with ER and leaves no results to print.
+    <Fact>
+    Public Sub SchemaLabileFermaIlCalcolo()
+        Dim Er As Boolean
+        Carica(Portale.Replace("T 1 3 1  T 2 4 1", "P 1 3 1  P 2 4 1") & """o"" FO 1 0 0  3 10 0 0")
+        LeggiDatiGen(Er) : Assert.False(Er)
+        EseguiCalcoloGen(TelG, Er)
+        Assert.True(Er)
+        Assert.Null(TelG.Ris)
+    End Sub
 End Class
