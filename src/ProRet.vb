@@ -456,10 +456,11 @@ Module ProRet
     Public Sub ConverteRisRet(ByVal nDom As Integer, ByVal nPil As Integer, ByVal nPian As Integer, ByVal N As Integer, ByVal Wnkl As Boolean, ByVal DefEst As Boolean,
                               ByVal NB(,) As Integer, ByVal NR(,) As Integer, ByVal NF() As Integer, ByVal A() As Double, ByVal I() As Double,
                               ByVal NTrav As Integer, ByVal NI() As Integer, ByVal PI() As Integer, ByVal NG(,) As Integer,
-                              ByVal R As RisultatiGen, ByRef RR As RisultatiRet)
+                              ByVal R As RisultatiGen, ByRef RR As RisultatiRet, Optional ByVal FM As FormaModaleRet = Nothing)
         '============================================================================================
         ' risultati del telaio convertito riportati a travi, pilastri, nodi e traversi; i rapporti
-        ' sollecitazione/resistenza valgono -1 (non calcolati) senza domini
+        ' sollecitazione/resistenza valgono -1 (non calcolati) senza domini; FM (i modi gia'
+        ' convertiti) solo per l'inviluppo di un caso modale
         Dim Ri As Integer, Pn As Integer, Fo As Integer, Na As Integer, Nd As Integer, Tv As Integer, Pos As Integer, Kc As Integer, U As Integer
         Dim S As Double, Ris As Boolean, Chk As Boolean
         ReDim RR.MS(nPil - 1, nPian), RR.MD(nPil - 1, nPian), RR.VS(nPil - 1, nPian), RR.VD(nPil - 1, nPian)
@@ -528,19 +529,39 @@ Module ProRet
             Pos = Pos + 1
         Next Tv
         '... pilastri inestensibili (testa con spostamento verticale impedito): lo sforzo normale,
-        ' nullo nel modello, e' la somma dall'alto delle azioni sui vincoli verticali del ritto
+        ' nullo nel modello, e' la somma dall'alto delle azioni sui vincoli verticali del ritto;
+        ' nell'inviluppo e' la combinazione degli sforzi normali dei modi
         For Ri = 1 To nPil
             S = 0
             For Pn = nPian To 1 Step -1
                 Nd = NodoRet(nPil, Ri, Pn)
                 If Not SezioneNulla(NR(Ri, Pn), A, I) And NG(Nd, 2) = 0 Then
-                    S = S + R.AzVfix(Nd, 2) : RR.SN(Ri, Pn) = S
+                    S = S + R.AzVfix(Nd, 2) : RR.SN(Ri, Pn) = If(FM.Rmod Is Nothing, S, InviluppoSN(FM, Ri, Pn))
                 Else
                     S = 0
                 End If
             Next Pn
         Next Ri
     End Sub
+    '============================================================================================
+    Private Function InviluppoSN(ByVal FM As FormaModaleRet, ByVal Ri As Integer, ByVal Pn As Integer) As Double
+        '============================================================================================
+        ' sforzo normale del pilastro (Ri, Pn) combinato sui modi come le altre caratteristiche:
+        ' SRSS, o CQC con i coefficienti Rgrec, col segno del modo principale
+        Dim M As Integer, H As Integer, S As Double
+        For M = 1 To UBound(FM.Rmod)
+            For H = 1 To UBound(FM.Rmod)
+                If Info.SovrCQC Then
+                    S = S + FM.Rgrec(M, H) * FM.Rmod(M).SN(Ri, Pn) * FM.Rmod(H).SN(Ri, Pn)
+                ElseIf M = H Then
+                    S = S + FM.Rmod(M).SN(Ri, Pn) ^ 2
+                End If
+            Next H
+        Next M
+        S = Math.Sqrt(Math.Max(S, 0))
+        If Math.Sign(FM.Rmod(FM.ModPrinc).SN(Ri, Pn)) <> 0 Then S = S * Math.Sign(FM.Rmod(FM.ModPrinc).SN(Ri, Pn))
+        Return S
+    End Function
     '============================================================================================
     Public Sub OutputPiani(ByRef Txt As Testo, ByVal AltVar As Boolean, ByVal Piani As Integer, ByVal Pilastri As Integer, ByVal NP() As Integer, ByVal HI() As Double, ByVal H(,) As Double)
         '============================================================================================

@@ -441,8 +441,10 @@ Module TelRet
                 Next m
 
                 R = TelG.Ris(Ca)
+                ' i modi servono allo sforzo normale dei pilastri nell'inviluppo; TELSPA passa di qui
+                ' anche i casi statici, senza modi
                 ConverteRisRet(DomRes.nDom, TelR.Pilastri, TelR.Piani, N, TelR.Wnkl, Info.DefEst, TelR.NB, TelR.NR, TelR.NF, SezCorr.A, SezCorr.I, _
-                               TelG.Traversi, TelG.NI, TelG.PI, TelG.N, R, TelR.Ris(Ca))
+                               TelG.Traversi, TelG.NI, TelG.PI, TelG.N, R, TelR.Ris(Ca), If(nMod > 0, TelR.FMod(Ca), Nothing))
 
             End If
 

@@ -1058,6 +1058,9 @@ Module TelSpa
                     ReDim FModG.Part(0)
                     ReDim FModG.MasMod(0), FModG.Forze(0, 0), FModG.FX(0, 0), FModG.Rgrec(0, 0)
                     FModG.ModPrinc = TelS.FMod(IC).ModPrinc
+                    ' coefficienti CQC dell'edificio: ConvRisultatiRet vi combina lo sforzo normale dei
+                    ' pilastri inestensibili dei telai R
+                    FModG.Rgrec = TelS.FMod(IC).Rgrec
                     C1 = TelG.Car(IC) : C1.MoAn = True : C1.nMod = nMod
                     TelS.TelR(Z).Car(IC).MoAn = True
                     RisG = TelG.Ris(IC)

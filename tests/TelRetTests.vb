@@ -85,6 +85,19 @@ Public Class TelRetTests
         Assert.True(HaRiga(TxtOut, "    2", "15.813", "4.954"))
     End Sub
 
+    ' Inextensible columns (the default): each mode's N is rebuilt from its restraint actions, and
+    ' the envelope combines those N as every other value (SRSS, or CQC), with the principal mode's sign.
+    <Fact>
+    Public Sub ModaleSforzoNormaleDeiPilastriInestensibili()
+        For Each CQC As Boolean In {False, True}
+            Esegui(Telaio & """sisma"" MO 2  30 40  " & Spettro, CQC:=CQC)
+            Dim Fm As FormaModaleRet = TelR.FMod(1)
+            Dim N1 As Double = Fm.Rmod(1).SN(1, 1), N2 As Double = Fm.Rmod(2).SN(1, 1)
+            Dim Rho As Double = If(CQC, Fm.Rgrec(1, 2), 0)
+            Assert.Equal(Math.Sign(N1) * Math.Sqrt(N1 * N1 + N2 * N2 + 2 * Rho * N1 * N2), TelR.Ris(1).SN(1, 1), 6)
+        Next
+    End Sub
+
     ' First hinge where vertical + lambda * lateral moments reach MRd (numpy): column 12 foot
     ' (bar 6, end 1) at Vb = 253.16 kN; the stiffness of the elastic branch is 24.448 kN/mm.
     <Fact>
