@@ -552,9 +552,10 @@ Module TelSpa
                 If Info.DefEst = False Then Call ContrRitti(PZ, NZ, TelR.NP, TelR.NB, TelR.NR, SezCorr.A, SezCorr.I, ER)
                 If ER = True Then Exit Sub
 
-                ' conversione definitiva delle caratteristiche geometriche del telaio
+                ' conversione definitiva delle caratteristiche geometriche del telaio (con i piedi sul
+                ' graticcio i pilastri sono estensibili, come su suolo alla Winkler)
 
-                Call ConverteGeomRet(PZ, NZ, TelR.Wnkl, TelR.TraRig, Info.DefEst,
+                Call ConverteGeomRet(PZ, NZ, TelR.Wnkl, TelR.TraRig, Info.DefEst Or P > 0,
                                      TelR.DL, TelR.H, TelR.NB, TelR.NR, TelR.NF, TelR.BF, TelR.KF,
                                      TelR.TrRigTra, TelR.TrRigPil, TelR.TrRigFon,
                                      TelR.DomB, TelR.DomR, DomRes.nDom,
@@ -2633,7 +2634,7 @@ ProssimoPilGen:
                 Next J
                 ' output delle tabelle dei pilastri
                 Call StampaTabPil(TxtOut, Info.SistInt, TelS.nPilSpa, TelS.PSZ, TelS.NumerPil, TelS.SeqPil, TelS.TabPil(C))
-                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst, Info.DefTag, RignoVirt, WnkTemp,
+                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, RignoVirt, WnkTemp,
                                    Info.NoRotImp)
             ElseIf CarS.TipoAna = 2 Then
 
@@ -2740,7 +2741,7 @@ ProssimoPilGen:
 
                 ' output delle tabelle dei pilastri
                 Call StampaTabPil(TxtOut, Info.SistInt, TelS.nPilSpa, TelS.PSZ, TelS.NumerPil, TelS.SeqPil, TelS.TabPil(C))
-                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst, Info.DefTag, RignoVirtMod, WnkTempMod,
+                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, RignoVirtMod, WnkTempMod,
                                    Info.NoRotImp)
 
             End If
