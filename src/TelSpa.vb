@@ -2715,14 +2715,15 @@ ProssimoPilGen:
                     AggiungiRiga(TxtOut, "TELAIO N. " & J & " - inviluppo dei modi")
 
                     If TelS.TipoTel(J) = "G" Then
+                        Dim Inizio As Integer = TxtOut.NumRighe
                         StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
                         ' rimozione delle azioni sui vincoli mutui dall'inviluppo
                         Dim i2 As Short
                         Dim fTrovato As Boolean = False
-                        ' The search runs from the end, so the latest heading of this kind is
-                        ' found. The truncation keeps lines up to four before the heading and
-                        ' drops everything from there on.
-                        For i2 = TxtOut.NumRighe To 1 Step -1
+                        ' The heading is searched only among the lines of this envelope. The block
+                        ' runs from the two blank lines before it to the storey stiffness table
+                        ' (-calcrig), which is kept, or to the end.
+                        For i2 = TxtOut.NumRighe To Inizio + 1 Step -1
                             If Left(TxtOut.a(i2), 24) = "AZIONI SUI VINCOLI MUTUI" Then
                                 fTrovato = True
                                 PrimaRigaVirtuale = i2
@@ -2730,8 +2731,11 @@ ProssimoPilGen:
                             End If
                         Next
                         If fTrovato = True Then
-                            TxtOut.NumRighe = PrimaRigaVirtuale - 4 ' quattro righe vuote
+                            Dim Fine As Integer = Array.IndexOf(TxtOut.a, "Rigidezza del telaio a ciascun piano", PrimaRigaVirtuale)
+                            Dim Resto As String() = If(Fine > 0, TxtOut.a.Skip(Fine - 1).ToArray(), {})
+                            TxtOut.NumRighe = PrimaRigaVirtuale - 3 ' due righe vuote
                             ReDim Preserve TxtOut.a(TxtOut.NumRighe)
+                            For Each Riga As String In Resto : AggiungiRiga(TxtOut, Riga) : Next
                         End If
                     ElseIf TelS.TipoTel(J) = "R" Then
                         StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
