@@ -206,9 +206,9 @@ Partial Module ProCom
                     ' interpolazione lineare del momento resistente
                     LimM = False
                     For I2 = 2 To Res.DatiMN(0, 0)
-                        ' The comparison is strict, so an N1 equal to the last tabulated value
-                        ' matches no segment and LimM stays False.
-                        If N1 < Res.DatiMN(0, I2) Then
+                        ' An N1 equal to a tabulated value closes the segment that ends there,
+                        ' so the last tabulated value is checked too.
+                        If N1 <= Res.DatiMN(0, I2) Then
                             Mm = N1 - Res.DatiMN(0, I2 - 1)
                             ' Example: points (N 0, M 100) and (N 50, M 150) with N1 = 20 give Dd
                             ' = 50*20/50 = 20, so the limit is 120.

@@ -330,7 +330,7 @@ Partial Module ProCom
 
             If ModPO = 3 Then
                 PassoVbPO = Val(PrelevaStringa(tInp, ER))
-                Call EcoDati(tEco, "'--- passo per l’analisi pushover in termini di Vb: " & PassoPO, ER <> 0)
+                Call EcoDati(tEco, "'--- passo per l’analisi pushover in termini di Vb: " & PassoVbPO, ER <> 0)
                 If PassoVbPO <= 0 Then
                     MsgBox("Esecuzione interrotta: il passo Vb per l’analisi pushover deve essere maggiore di zero", MsgBoxStyle.Exclamation, "Errore nel file dati")
                     ER = 1 : Exit Sub

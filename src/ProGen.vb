@@ -135,7 +135,7 @@ Module ProGen
             ' .. sforzo normale
             If Stato.Snr1(A) >= 0 Or Stato.Snr2(A) >= 0 Then
                 AzCorrett(Ris.N1(A), Res1(A).NuP, Res1(A).NuN, N)
-                AzCorrett(Ris.N2(A), Res2(A).NuP, Res2(A).NuN, N)
+                AzCorrett(Ris.N2(A), Res2(A).NuP, Res2(A).NuN, M2)
                 If N <> 0 Or M2 <> 0 Then ChkAzioniCorr = True
             End If
         Next A
@@ -237,9 +237,9 @@ Module ProGen
                 '... ricalcolcolo la matrice di rigidezza del sistema
                 J = 0
                 CalcoloGen_1_MatRig(TelG, "", J)
-                ' A nonzero J from the stiffness build sets ER and leaves the loop without a
-                ' further solve.
-                If J Then ER = True : Exit Do
+                ' A nonzero J from the stiffness build sets ER and returns at once, as a solve
+                ' error does, before any write-back to PO.
+                If J Then ER = True : Exit Sub
                 ReDim RisF.R(0)
                 ReDim RisF.SpAs(0)
                 ReDim RisF.SpRe(0)
@@ -447,10 +447,10 @@ Module ProGen
                     End If
                 End If
                 ' A single axial value N is applied to the whole member. N starts as the end-1
-                ' excess, and the end-2 excess replaces it only when it is nonzero and smaller in
-                ' magnitude. Example: N1 = 30 and N2 = 20 give N = 20.
+                ' excess, and the end-2 excess replaces it when it is nonzero and N is zero or
+                ' larger in magnitude. Example: N1 = 30 and N2 = 20 give N = 20.
                 N = N1
-                If N2 <> 0 And Math.Abs(N2) < Math.Abs(N) Then N = N2
+                If N2 <> 0 And (N = 0 Or Math.Abs(N2) < Math.Abs(N)) Then N = N2
                 If N Then
                     AzioniCorr = True
                     Dx = X(Estr(A, 2)) - X(Estr(A, 1)) : Dy = Y(Estr(A, 2)) - Y(Estr(A, 1))

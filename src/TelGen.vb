@@ -730,8 +730,9 @@ Module TelGen
         SB = TelG.SB
         Dim TipoAnalisi As Short = CG.TipoAna
         ReDim VetMa(NumTrav)
-        ' A static case with no loads of any kind leaves RG untouched.
-        If TipoAnalisi = 1 And (CG.QN > 0 Or CG.QAf > 0 Or CG.QA > 0) Then
+        ' A static case with no loads of any kind is solved too: its results are zero, sized as
+        ' the callers read them (the vertical loads of a pushover may be absent).
+        If TipoAnalisi = 1 Then
             ReDim RG.vx(NumN), RG.vy(NumN), RG.rot(NumN), RG.M1(NumAsta), RG.M2(NumAsta), RG.V1(NumAsta), RG.V2(NumAsta), RG.N1(NumAsta), RG.N2(NumAsta), RG.M1chk(NumAsta), RG.M2chk(NumAsta), RG.V1chk(NumAsta), RG.V2chk(NumAsta), RG.N1chk(NumAsta), RG.N2chk(NumAsta), RG.CarSoll(NumAsta), RG.RigTrasl(NumAsta), RG.fi1(NumAsta), RG.fi2(NumAsta), RG.Delta(NumAsta), RG.ForPia(Ntr), RG.TagPia(Ntr), RG.SpAs(Ntr), RG.SpRe(Ntr), RG.AzSquil(NumN, 3), RG.R(NZ), VTagPi(NZ)
             TermNoto(TelG.TraRig, NumN, NumAsta, TelG.X, TelG.Y, SezCorr.A, SezCorr.I, TelG.Easta, TelG.TipoAsta, TelG.Estr, TelG.NT, TelG.K, TelG.B, TelG.TrRig, TelG.KrMol, TelG.N, CG.P, CG.F, CG.Fast, VTagPi)
             RG.Vb = 0.0#

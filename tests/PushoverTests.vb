@@ -74,6 +74,10 @@ Public Class PushoverTests
         OutputExcel_SpoTravPO(T, True, 0, TelG)
         Assert.True(HaRiga(T(1), "SpAs", "0.000", "5.000", "10.000"))
         Assert.True(HaRiga(T(1), "Fpia", "279.643", "559.287"))
+        ' without vertical loads step 0 is the unloaded frame and the curve is the same
+        Esegui("""TELGEN 5.5"" ""portale"" 4 3 1  1 2" & vbLf & Geo & "T 1 3 1  T 2 4 1  T 3 4 2" & vbLf & Po("1 32 0 5 0 10").Replace("0 0 1 3 0 -20", "0 0 0"))
+        Assert.Equal(0.0, TelG.PO(1).Dt(0))
+        Curva(TelG.PO(1), 1, 279.643, 5, 1.05076)
     End Sub
 
     ' The same frame in technical units (t, m; E = 300000 kg/cm2, 1 t at the top, 20 t of mass
@@ -221,6 +225,29 @@ Public Class PushoverTests
         ' up to the first hinge mu = 1 (measured from Dt(0)), so D-DAP gives the DAP value
         Assert.Equal(TelG.PO(1).ag(1), TelG.PO(2).ag(1), 0.000001)
         Assert.True(HaRiga(TxtOut, "snr    4-1  snr    4-2"))
+        ' with pinned columns the brace alone holds the frame: its buckling (N = -100 kN at Vb =
+        ' -100 cos a = -89.44 kN) leaves a mechanism that the correction cannot solve, and the
+        ' curve ends on the saved step
+        Esegui(Portale.Replace("4 3 1  1 2 NRES 1", "4 4 1  1 3 NRES 2").Replace("0.60 1" & vbLf, "0.60 1  G 0.002 0.002 0.000001 UPN 1" & vbLf).
+               Replace("0.02  T 1 3 1 1 0  T 2 4 1 1 0", "0.02  N2 300 300 100 50  P 1 3 1 0 0  P 2 4 1 0 0") & "P 1 4 3 2 2  " & Po("4 2 1 0 5 0 12.5"))
+        Assert.Equal(4S, TelG.PO(1).Stato.Passo)
+        Vicini(0.01, {TelG.PO(1).Vb(3), TelG.PO(1).Vb(4)}, -89.44, -89.44)
+    End Sub
+
+    ' An axial hinge (member 1 from (0, 0) to (0, 3), Nu = 50 kN) needs a correction when either
+    ' end is beyond Nu, and the member takes the excess of the end that has one: N1 = -40 and N2
+    ' = -70 give N = -20 along the axis.
+    <Fact>
+    Public Sub AzioniCorrettiveDelloSforzoNormale()
+        Dim Stato As New StatoTelGen With {.Cer1 = {-1S, -1S}, .Cer2 = {-1S, -1S}, .Snr1 = {-1S, 0S}, .Snr2 = {-1S, 0S}}
+        Dim Res() As Resistenza = {New Resistenza, New Resistenza With {.NuN = 50, .NuP = 50}}
+        Dim R As New RisultatiGen With {.M1 = {0, 0.0}, .M2 = {0, 0.0}, .N1 = {0, -70.0}, .N2 = {0, -40.0}}
+        Assert.True(ChkAzioniCorr(1, Stato, R, Res, Res))
+        R.N1 = {0, -40.0} : R.N2 = {0, -70.0}
+        Dim F(2, 3), Fast(1, 3, 4) As Double, Az As Boolean
+        DefinisciAzioniCorr(1, {{0, 0, 0}, {0, 1, 2}}, {0, 0, 0.0}, {0, 0, 3.0}, Stato, R, Res, Res, F, Fast, Az)
+        Assert.True(Az)
+        Assert.Equal({-20.0, 20.0, 20.0, -20.0}, {Fast(1, 1, 2), Fast(1, 2, 2), F(1, 2), F(2, 2)})
     End Sub
 
     ' Bilinearisations of Vb = 0, 50, 150, 160 kN over Dt = 0, 1, 2.5, 4 mm (area 407.5):
