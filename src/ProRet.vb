@@ -329,7 +329,7 @@ Module ProRet
         ' carichi statici: indici IVert IMom INod IOriz (0/1), poi i valori richiesti (assi globali,
         ' forze verso l'alto e momenti antiorari positivi); analisi modale: numero di modi (fino
         ' alla 5.1 il quarto indice), masse dei traversi e spettro
-        Dim Ri As Integer, Pn As Integer, Fo As Integer, Tv As Integer
+        Dim Ri As Integer, Pn As Integer, Fo As Integer, Tv As Integer, S4 As String
         If TipoAna <> 1 And TipoAna <> 2 Then
             ErroreRet("tipo di analisi non previsto per telai a maglie rettangolari", ER) : Exit Sub
         End If
@@ -338,13 +338,14 @@ Module ProRet
             IVert = 0 : IMom = 0 : INod = 0 : IOriz = 0
         Else
             IVert = Val(InpOut.PrelevaStringa(tInp, ER)) : IMom = Val(InpOut.PrelevaStringa(tInp, ER))
-            INod = Val(InpOut.PrelevaStringa(tInp, ER)) : IOriz = Val(InpOut.PrelevaStringa(tInp, ER))
+            INod = Val(InpOut.PrelevaStringa(tInp, ER)) : S4 = UCase(InpOut.PrelevaStringa(tInp, ER)) : IOriz = Val(S4)
             Call Tel2016.EcoDati(tEco, "'--- carichi verticali distribuiti: " & IVert, ER)
             Call Tel2016.EcoDati(tEco, "'--- coppie nodali: " & IMom, ER)
             Call Tel2016.EcoDati(tEco, "'--- forze verticali nodali: " & INod, ER)
             Call Tel2016.EcoDati(tEco, "'--- forze orizzontali ai traversi: " & IOriz, ER)
             If TipoAna = 2 Then
-                nMod = IOriz : IOriz = 0
+                ' il quarto indice e' il numero dei modi, oppure "M=n" come in TELGEN 5.1
+                nMod = If(Left(S4, 1) = "M", Val(Mid(S4, InStr(S4, "=") + 1)), IOriz) : IOriz = 0
                 If IVert + IMom + INod <> 0 Then
                     ErroreRet("non è prevista analisi modale contemporaneamente a carichi", ER) : Exit Sub
                 End If

@@ -208,7 +208,7 @@ Module TelRet
                 Str = Val(PrelevaStringa(TxtInp, Er))
                 Str = Val(PrelevaStringa(TxtInp, Er))
                 Str = Val(PrelevaStringa(TxtInp, Er))
-                Str = Val(PrelevaStringa(TxtInp, Er))
+                Str = PrelevaStringa(TxtInp, Er)
 
                 If Left(UCase(Str), 1) = "M" Then
                     Leggipassi = True
@@ -352,7 +352,8 @@ Module TelRet
 
                 TelG.PO(nP).CarV.TipoAna = TelG.PO(nP).CarVret.TipoAna
                 TelG.PO(nP).CarV.Spettro = TelG.PO(nP).CarVret.Spettro
-                TelG.IntestCar(Ca) = TelR.IntestCar(Ca)
+                ' a pushover may come before any load case (Ca = 0)
+                If Ca > 0 Then TelG.IntestCar(Ca) = TelR.IntestCar(Ca)
 
                 TelG.PO(nP).CarV.MoAn = TelG.PO(nP).CarVret.MoAn : TelG.PO(nP).CarV.nMod = TelG.PO(nP).CarVret.nMod : TelG.PO(nP).CarV.Mas = TelG.PO(nP).CarVret.Mas
 
@@ -441,10 +442,9 @@ Module TelRet
                 Next m
 
                 R = TelG.Ris(Ca)
-                ' i modi servono allo sforzo normale dei pilastri nell'inviluppo; TELSPA passa di qui
-                ' anche i casi statici, senza modi
+                ' i modi servono allo sforzo normale dei pilastri nell'inviluppo
                 ConverteRisRet(DomRes.nDom, TelR.Pilastri, TelR.Piani, N, TelR.Wnkl, Info.DefEst, TelR.NB, TelR.NR, TelR.NF, SezCorr.A, SezCorr.I, _
-                               TelG.Traversi, TelG.NI, TelG.PI, TelG.N, R, TelR.Ris(Ca), If(nMod > 0, TelR.FMod(Ca), Nothing))
+                               TelG.Traversi, TelG.NI, TelG.PI, TelG.N, R, TelR.Ris(Ca), TelR.FMod(Ca))
 
             End If
 

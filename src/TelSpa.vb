@@ -918,7 +918,7 @@ Module TelSpa
                 For Z = 1 To TZ
 
                     TelG = TelS.TelG(Z) : C1 = TelG.Car(IC) : C1.MoAn = False
-                    TelS.TelR(Z).Car(IC).MoAn = True
+                    TelS.TelR(Z).Car(IC).MoAn = False
                     RisG = TelG.Ris(IC)
 
                     N = TelG.Nodi : T = TelG.Aste : ID = TelG.Traversi
@@ -1079,6 +1079,9 @@ Module TelSpa
                         ReDim RisG.M1(T), RisG.M2(T), RisG.V1(T), RisG.V2(T), RisG.N1(T), RisG.N2(T)
                         ReDim RisG.fi1(T), RisG.fi2(T), RisG.Delta(T), RisG.RigTrasl(T)
                         ReDim RisG.vx(N), RisG.vy(N), RisG.rot(N)
+                        ' Spostamenti lascia in Neta gli spostamenti del modo: ogni modo riparte
+                        ' dai carichi laterali del telaio
+                        For i = 1 To Nlat : Neta(i) = TelG.Ris(IC).R(i) : Next i
 
                         ' Ris.Rs is reused for every mode. The floor entries take this mode's
                         ' values and the grid entries are cleared, so nothing from the

@@ -103,11 +103,14 @@ Public Class TelRetTests
     <Fact>
     Public Sub PushoverConDominiDopoUnCarico()
         Dim Verticali As String = "1 0 0 0  -20 -30 -25 -35" & vbLf
-        Esegui("""TELRET 5.5"" ""po"" 3 2  1 2 NRES 2  0 0  11 12 13  3 4  5 6  SISINT  30000 0.2" & vbLf &
+        Dim Telaio As String = """TELRET 5.5"" ""po"" 3 2  1 2 NRES 2  0 0  11 12 13  3 4  5 6  SISINT  30000 0.2" & vbLf &
                "R 0.3 0.5 1  R 0.3 0.6 1  MV 200 200 400 0.03 0.03  MV 250 200 400 0.03 0.03" & vbLf &
-               "2 2 2  2 2 2  1 1 1  1 1 1  1 1 1" & vbLf & "2 2 2  2 2 2  1 1 1  1 1 1  1 1 1" & vbLf &
-               """verticali"" FO " & Verticali &
-               """spinta"" PO  1 1  0 1 0 11  30 40  3 0.2 2.5 0.4 B T1 0 5 0 0  " & Verticali & "2 1", DefEst:=True)
+               "2 2 2  2 2 2  1 1 1  1 1 1  1 1 1" & vbLf & "2 2 2  2 2 2  1 1 1  1 1 1  1 1 1" & vbLf
+        Dim Spinta As String = """spinta"" PO  1 1  0 1 0 11  30 40  3 0.2 2.5 0.4 B T1 0 5 0 0  " & Verticali & "2 1" & vbLf
+        ' the pushover may also come before the load cases
+        Esegui(Telaio & Spinta & """verticali"" FO " & Verticali, DefEst:=True)
+        Assert.Equal(253.16, TelG.PO(1).Vb(11), 2)
+        Esegui(Telaio & """verticali"" FO " & Verticali & Spinta, DefEst:=True)
         Dim P As Pushover = TelG.PO(1)
         ' reference node: the first node of the top traverse
         Assert.Equal(9S, P.NodoTop)
@@ -157,6 +160,9 @@ Public Class TelRetTests
         Assert.Equal(0.2934, T1, 4)
         Esegui(Telaio & """carichi"" FO 1 0 0 1  -20 -30 -25 -35  20 10" & vbLf & """s"" MO 2  30 40  " & Spettro)
         Assert.Equal(TelR.Ris(1).SN(2, 1), SN, 9)
+        Assert.Equal(TelR.FMod(2).T(1), T1, 9)
+        ' the modal case may also be marked as in TELGEN 5.1, "M=2"
+        Esegui(Replace(Telaio, "5.5", "5.1") & """carichi"" 1 0 0 1  -20 -30 -25 -35  20 10" & vbLf & "0 0 0 M=2  30 40  " & Spettro)
         Assert.Equal(TelR.FMod(2).T(1), T1, 9)
     End Sub
 
