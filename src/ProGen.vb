@@ -77,10 +77,11 @@ Module ProGen
                     ' comunque le cerniere aperte vengono recuperate in un passo successivo 
                     ' (quindi non dovrebbe essere un problema)
                     PO.Dt(Pnew) = PO.Dt(P)
-                    ' Only Dt, Vb and ag are moved. Events recorded at step P are relabelled to
-                    ' Pnew.
+                    ' The step's curve values and results move down, and events recorded at step P
+                    ' are relabelled to Pnew.
                     PO.Vb(Pnew) = PO.Vb(P)
                     PO.ag(Pnew) = PO.ag(P)
+                    PO.Ris(Pnew) = PO.Ris(P) : PO.MoltF(Pnew) = PO.MoltF(P)
                     For A = 1 To nAste
                         If PO.Stato.Cer1(A) = P Then PO.Stato.Cer1(A) = Pnew
                         If PO.Stato.Cer2(A) = P Then PO.Stato.Cer2(A) = Pnew
@@ -104,8 +105,9 @@ Module ProGen
                 Next A
             End If
         Next P
-        ' If no step matches, Passo becomes 0.
+        ' If no step matches, Passo becomes 0. The tables read the steps up to UBound(Dt).
         PO.Stato.Passo = Pnew
+        ReDim Preserve PO.Dt(Pnew), PO.Vb(Pnew), PO.ag(Pnew), PO.Ris(Pnew), PO.MoltF(Pnew)
     End Sub
     '============================================================================================
     Public Function ChkAzioniCorr(ByVal JZ As Short, ByVal Stato As Definizioni.StatoTelGen, ByVal Ris As Definizioni.RisultatiGen, ByVal Res1() As Definizioni.Resistenza, ByVal Res2() As Definizioni.Resistenza) As Boolean

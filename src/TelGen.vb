@@ -505,6 +505,7 @@ Module TelGen
             ProdottoCostVet(-1.0#, RisF.SpRe, RisF.SpRe, ErCod)
             ProdottoCostMat(-1.0#, RisF.AzSquil, RisF.AzSquil, ErCod)
             ProdottoCostVet(-1.0#, RisF.ForPia, RisF.ForPia, ErCod)
+            ProdottoCostVet(-1.0#, RisF.TagPia, RisF.TagPia, ErCod)
             ProdottoCostVet(-1.0#, RisF.vx, RisF.vx, ErCod)
             ProdottoCostVet(-1.0#, RisF.vy, RisF.vy, ErCod)
             ProdottoCostVet(-1.0#, RisF.rot, RisF.rot, ErCod)
@@ -514,6 +515,9 @@ Module TelGen
             ProdottoCostVet(-1.0#, RisF.V2, RisF.V2, ErCod)
             ProdottoCostVet(-1.0#, RisF.N1, RisF.N1, ErCod)
             ProdottoCostVet(-1.0#, RisF.N2, RisF.N2, ErCod)
+            ProdottoCostVet(-1.0#, RisF.fi1, RisF.fi1, ErCod)
+            ProdottoCostVet(-1.0#, RisF.fi2, RisF.fi2, ErCod)
+            ProdottoCostVet(-1.0#, RisF.Delta, RisF.Delta, ErCod)
             RisF.Vb = -RisF.Vb
         End If
     End Sub

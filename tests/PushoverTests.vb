@@ -158,6 +158,9 @@ Public Class PushoverTests
         Assert.Equal({1S, 2S}, {P.Stato.Cer1(1), P.Stato.Cer1(2)})
         Assert.Equal({100.0, 100.0}, {P.Ris(5).M1(1), P.Ris(5).M1(2)}.Select(Function(M) Math.Round(M, 6)))
         Assert.True(HaRiga(TxtOut, "   2        0.5169       -120.70        -2.512      cer    2-1"))
+        ' the storey shear and the end rotations turn with the push: the beam stays elastic
+        Assert.Equal(P.Vb(5), P.Ris(5).TagPia(1), 3)
+        Assert.Equal(P.Ris(5).rot(3), P.Ris(5).fi1(3), 6)
     End Sub
 
     ' Step control with hinges at 1.620 and 2.512 mm and PassoPO = 2 mm: ModPO 0 goes straight to
@@ -179,6 +182,9 @@ Public Class PushoverTests
         Curva(Q, 2, 140.2433, 4, 0.89328)
         Curva(Q, 3, 166.5207, 6, 1.1465)
         Assert.Equal({2S, 1S}, {Q.Stato.Cer1(1), Q.Stato.Cer1(2)})
+        ' the kept steps keep their results, and the tables end on the last one
+        Assert.Equal(3, UBound(Q.Dt))
+        Assert.Equal(Q.Vb(1), Q.Ris(1).TagPia(1), 3)
         Assert.Equal(3S, R.Stato.Passo)
         Curva(R, 1, -103.4185, -2, 0.38521)
         Curva(R, 2, -140.2433, -4, 0.50297)
