@@ -12,8 +12,8 @@ Module Definizioni
     Public Const DefScalaLs As Integer = 100
 
     ''' <summary>
-    ''' CS, N2 and N1 run from 1 to nMaxFasta, so an array indexed by them needs an upper bound of
-    ''' at least nMaxFasta.
+    ''' nMaxFasta is the most concentrated loads a member takes (the rows of Fast); CS, N2 and N1
+    ''' are the methods for the acceleration (MetVal): capacity spectrum (Freeman), N2 and N1.
     ''' </summary>
     Public Const nMaxFasta As Integer = 3
     Public Const CS As Integer = 1

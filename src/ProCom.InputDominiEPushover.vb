@@ -362,8 +362,8 @@ Partial Module ProCom
             ' 0 means no limit and is replaced by 10000. A negative value is taken as its
             ' magnitude, so -50 becomes 50.
             If SpoMax = 0 Then
-                Call EcoDati(tEco, "'---    nessun limite per lo spostamento (in realtà, si assume un limite pari a " & CStr(10000) & " mm)", ER <> 0)
-                SpoMax = 10000.0F
+                Call EcoDati(tEco, "'---    nessun limite per lo spostamento (in realtà, si assume un limite pari a " & CStr(MaxSpoLab) & " mm)", ER <> 0)
+                SpoMax = MaxSpoLab
             ElseIf SpoMax < 0 Then
                 SpoMax = -SpoMax
                 Call EcoDati(tEco, "'---    lo spostamento limite è considerato in valore assoluto", ER <> 0)

@@ -280,7 +280,7 @@ Partial Module ProCom
         End If
 
         Select Case MetVal
-            Case 1
+            Case CS
                 Const G As Double = 9.81
                 Dim A1() As Double
                 Dim Msd As Double
@@ -324,7 +324,7 @@ Partial Module ProCom
                     Ag(J) = Sa * (Dt(J) - Dt(0)) / Msd
                 Next J
 
-            Case 2
+            Case N2
                 Dim A1() As Double
                 ReDim A1(Traversi)
                 Const G As Double = 9.81
@@ -374,7 +374,7 @@ Partial Module ProCom
                     End If
                 Next J
 
-            Case 3
+            Case N1
                 Dim Sa1 As Double
                 Dim Sc As Double
 

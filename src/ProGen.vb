@@ -192,14 +192,14 @@ Module ProGen
         ReDim CarF.SpoTrav(0)
         ' In Fast, slot (A,0,0) counts the rows in use, and rows 1 to 3 hold Fx, Fy, M and the
         ' position x0 in columns 1 to 4.
-        ReDim CarF.Fast(TelG.Aste, 3, 4)
+        ReDim CarF.Fast(TelG.Aste, nMaxFasta, 4)
         ReDim CarF.P(TelG.Aste, 2)
         ReDim CarF.CarAsta(TelG.Aste)
         For A = 1 To TelG.Aste
-            ReDim CarF.CarAsta(A).x0(3)
-            ReDim CarF.CarAsta(A).Fx(3)
-            ReDim CarF.CarAsta(A).Fy(3)
-            ReDim CarF.CarAsta(A).Mz(3)
+            ReDim CarF.CarAsta(A).x0(nMaxFasta)
+            ReDim CarF.CarAsta(A).Fx(nMaxFasta)
+            ReDim CarF.CarAsta(A).Fy(nMaxFasta)
+            ReDim CarF.CarAsta(A).Mz(nMaxFasta)
         Next A
         CarF.Spettro = PO.Spettro
         CarF.TipoAna = 1
@@ -301,7 +301,7 @@ Module ProGen
                     '... gestisco la seconda e le eventuali ulteriori iterazioni:
                     '- definisco le azioni correttive da applicare alla struttura originaria
                     ReDim CarF.F(TelG.Nodi, 3)
-                    ReDim CarF.Fast(TelG.Aste, 3, 4)
+                    ReDim CarF.Fast(TelG.Aste, nMaxFasta, 4)
                     ReDim CarF.P(TelG.Aste, 2)
                     ReDim CarF.Mas(0)
                     ReDim CarF.SpoTrav(0)
@@ -614,7 +614,7 @@ Module ProGen
     Public Sub InputCarGen(ByRef tInp As Definizioni.Testo, ByRef tEco As Definizioni.Testo, ByVal TipoAna As Short, ByVal IZ As Integer, ByVal JZ As Integer, ByVal KZ As Integer, ByVal SistInt As Boolean, ByVal TA() As String, ByRef QN As Integer, ByRef QA As Integer, ByRef QAf As Integer, ByRef F(,) As Double, ByRef CarAsta() As Definizioni.CarAstaGen, ByRef Fast(,,) As Double, ByRef P(,) As Double, ByRef nMod As Integer, ByRef Mas() As Double, ByRef Spettro As Definizioni.DatiSpettro, ByRef SpoTrav() As Double, ByRef ER As Integer)
         '============================================================================================
         Dim I As Integer, J As Integer, N As Integer, A As Integer, X As Double, Y As Double, Fxa As Double, Xa As Double
-        Dim Px As Double, Py As Double, Pxa As Double, Pya As Double, s As String, FastAz(3) As Double, OrdFor(3, 4) As Double
+        Dim Px As Double, Py As Double, Pxa As Double, Pya As Double, s As String, FastAz(nMaxFasta) As Double, OrdFor(nMaxFasta, 4) As Double
         Dim NF As Integer, Ordini() As Integer, Nc As Integer, k As Integer
         Dim Fya As Double, Ma As Double
         Dim TestoV() As String
@@ -673,12 +673,12 @@ Module ProGen
                         ' Fast(A,0,0) counts the loads already stored on member A. Rows 1 to 3
                         ' hold Fx, Fy, M and x0, so a fourth load is echoed as ignored.
                         N = Fast(A, 0, 0)
-                        If N < 3 Then
+                        If N < nMaxFasta Then
                             N = N + 1 : Fast(A, 0, 0) = N
                             Fast(A, N, 1) = Fxa : Fast(A, N, 2) = Fya : Fast(A, N, 3) = Ma : Fast(A, N, 4) = Xa
                             Call Tel2016.EcoDati(tEco, "'---    asta " & A & "   Fx = " & Fxa & "   Fy = " & Fya & "   M = " & Ma & "   X0 = " & Xa, ER)
                         Else
-                            Call Tel2016.EcoDati(tEco, "'---    asta " & A & "ATTENZIONE: carico concentrato non considerato (ammessi max " & 3 & " carichi)", ER)
+                            Call Tel2016.EcoDati(tEco, "'---    asta " & A & "ATTENZIONE: carico concentrato non considerato (ammessi max " & nMaxFasta & " carichi)", ER)
                         End If
                     Next J
                     ' Members with more than one load have their rows reordered by the permutation
@@ -1163,9 +1163,9 @@ Module ProGen
         Call InpOut.AggiungiRiga(Txt, SS)
         SS = "Metodo per la valutazione dell'accelerazione: "
         Select Case MetVal
-            Case 1 : SS = SS & "metodo di Freeman"
-            Case 2 : SS = SS & "metodo N2 (Fajfar)"
-            Case 3 : SS = SS & "metodo N1 (Bosco, Mirevex, Marino)"
+            Case CS : SS = SS & "metodo di Freeman"
+            Case N2 : SS = SS & "metodo N2 (Fajfar)"
+            Case N1 : SS = SS & "metodo N1 (Bosco, Mirevex, Marino)"
         End Select
         Select Case MetBil
             Case 1 : SS = SS & "- bilinearizzazione secondo Eurocodice 8"

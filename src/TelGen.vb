@@ -93,7 +93,7 @@ Module TelGen
                     EcoDati(TxtEco, "    Schema di carico n. " & IP, ER)
                     ' Preserve keeps the cases already read; index 0 is not used.
                     ReDim Preserve TelG.Car(IP), TelG.IntestCar(IP), TelG.FMod(IP)
-                    ReDim TelG.Car(IP).F(M, 3), TelG.Car(IP).Fast(N, 3, 4), TelG.Car(IP).P(N, 2), TelG.Car(IP).CarAsta(N)
+                    ReDim TelG.Car(IP).F(M, 3), TelG.Car(IP).Fast(N, nMaxFasta, 4), TelG.Car(IP).P(N, 2), TelG.Car(IP).CarAsta(N)
                     For I = 1 To N
                         ' Each member gets load arrays with one element so later code never meets
                         ' unallocated arrays.
@@ -121,11 +121,11 @@ Module TelGen
                     ReDim Preserve TelG.PO(IP), TelG.IntestPO(IP)
                     ' A pushover has two load sets: CarV for vertical loads, always static, and
                     ' CarF for lateral node forces, read only when TipoPO is 1.
-                    ReDim TelG.PO(IP).CarV.F(M, 3), TelG.PO(IP).CarV.Fast(N, 3, 4), TelG.PO(IP).CarV.P(N, 2), TelG.PO(IP).CarV.CarAsta(N)
+                    ReDim TelG.PO(IP).CarV.F(M, 3), TelG.PO(IP).CarV.Fast(N, nMaxFasta, 4), TelG.PO(IP).CarV.P(N, 2), TelG.PO(IP).CarV.CarAsta(N)
                     For I = 1 To N
                         ReDim TelG.PO(IP).CarV.CarAsta(I).x0(0), TelG.PO(IP).CarV.CarAsta(I).Fx(0), TelG.PO(IP).CarV.CarAsta(I).Fy(0), TelG.PO(IP).CarV.CarAsta(I).Mz(0)
                     Next
-                    ReDim TelG.PO(IP).CarF.F(M, 3), TelG.PO(IP).CarF.Fast(N, 3, 4), TelG.PO(IP).CarF.P(N, 2), TelG.PO(IP).CarF.CarAsta(N)
+                    ReDim TelG.PO(IP).CarF.F(M, 3), TelG.PO(IP).CarF.Fast(N, nMaxFasta, 4), TelG.PO(IP).CarF.P(N, 2), TelG.PO(IP).CarF.CarAsta(N)
                     For I = 1 To N
                         ReDim TelG.PO(IP).CarF.CarAsta(I).x0(0), TelG.PO(IP).CarF.CarAsta(I).Fx(0), TelG.PO(IP).CarF.CarAsta(I).Fy(0), TelG.PO(IP).CarF.CarAsta(I).Mz(0)
                     Next
@@ -277,11 +277,11 @@ Module TelGen
                 CarFor.F = New Double(TelG.Nodi, 3) {}
                 CarFor.Mas = New Double(TelG.Traversi) {}
                 CarFor.SpoTrav = New Double(TelG.Traversi) {}
-                CarFor.Fast = New Double(TelG.Aste, 3, 4) {}
+                CarFor.Fast = New Double(TelG.Aste, nMaxFasta, 4) {}
                 CarFor.P = New Double(TelG.Aste, 2) {}
                 CarFor.CarAsta = New CarAstaGen(TelG.Aste) {}
                 For I = 1 To TelG.Aste
-                    ReDim CarFor.CarAsta(I).x0(3), CarFor.CarAsta(I).Fx(3), CarFor.CarAsta(I).Fy(3), CarFor.CarAsta(I).Mz(3)
+                    ReDim CarFor.CarAsta(I).x0(nMaxFasta), CarFor.CarAsta(I).Fx(nMaxFasta), CarFor.CarAsta(I).Fy(nMaxFasta), CarFor.CarAsta(I).Mz(nMaxFasta)
                 Next I
                 CarFor.Spettro = .Spettro
 
@@ -926,7 +926,7 @@ Module TelGen
     End Sub
 
     Public Sub StampaGeomGen(ByRef TxtOut As Testo, ByVal Info As InformazioniPerEsecuzione, ByVal TelG As TelaioGen, ByVal MatCorr As Materiali, ByVal SezCorr As Sezioni, ByVal DomRes As DominiResistenza)
-        OutputIntestaz(TxtOut, "TELGEN 5.5.e", Info.FI, TelG.Intest)
+        OutputIntestaz(TxtOut, "TELGEN " & VersioneProgramma, Info.FI, TelG.Intest)
         OutputNodiGen(TxtOut, TelG.Nodi, TelG.X, TelG.Y, TelG.V, TelG.VCed, TelG.KV, TelG.Ntr, TelG.N, TelG.Carp, TelG.SN)
         OutputAsteGen(TxtOut, Info.SistInt, Info.DefTag, TelG.Wnkl, TelG.TraRig, TelG.MolRot, TelG.Aste, TelG.NT, TelG.TipoAsta, TelG.Estr, SezCorr.FS, SezCorr.B, SezCorr.H, SezCorr.A, SezCorr.AT, SezCorr.I, SezCorr.Sigla, SezCorr.Mat, TelG.B, TelG.K, TelG.TrRig, TelG.KrMol, TelG.Carp, TelG.SA, DomRes.nDom, TelG.Dom)
         OutputTabSez(TxtOut, Info.DefTag, SezCorr.NumSez, SezCorr.FS, SezCorr.B, SezCorr.H, SezCorr.A, SezCorr.AT, SezCorr.I, SezCorr.Sigla, SezCorr.Mat)

@@ -250,7 +250,7 @@ Module TelRet
                 ReDim TelR.Car(Ca).Mas(NTrav)
                 ' Each bar starts with no concentrated loads; the zero-length slot keeps the
                 ' arrays allocated.
-                ReDim TelG.Car(Ca).F(N, 3), TelG.Car(Ca).Fast(NBar, 3, 4), TelG.Car(Ca).P(NBar, 2), TelG.Car(Ca).CarAsta(NBar)
+                ReDim TelG.Car(Ca).F(N, 3), TelG.Car(Ca).Fast(NBar, nMaxFasta, 4), TelG.Car(Ca).P(NBar, 2), TelG.Car(Ca).CarAsta(NBar)
                 For i = 1 To NBar
                     ReDim TelG.Car(Ca).CarAsta(i).x0(0), TelG.Car(Ca).CarAsta(i).Fx(0), TelG.Car(Ca).CarAsta(i).Fy(0), TelG.Car(Ca).CarAsta(i).Mz(0)
                     TelG.Car(Ca).CarAsta(i).nCarConc = 0
@@ -294,12 +294,12 @@ Module TelRet
                 ReDim TelG.PO(nP).Mas(NTrav)
                 TelG.IntestPO(nP) = intest
 
-                ReDim TelG.PO(nP).CarV.F(N, 3), TelG.PO(nP).CarV.Fast(NBar, 3, 4), TelG.PO(nP).CarV.P(NBar, 2), TelG.PO(nP).CarV.CarAsta(NBar)
+                ReDim TelG.PO(nP).CarV.F(N, 3), TelG.PO(nP).CarV.Fast(NBar, nMaxFasta, 4), TelG.PO(nP).CarV.P(NBar, 2), TelG.PO(nP).CarV.CarAsta(NBar)
                 For i = 1 To NBar
                     ReDim TelG.PO(nP).CarV.CarAsta(i).x0(0), TelG.PO(nP).CarV.CarAsta(i).Fx(0), TelG.PO(nP).CarV.CarAsta(i).Fy(0), TelG.PO(nP).CarV.CarAsta(i).Mz(0)
                 Next
 
-                ReDim TelG.PO(nP).CarF.F(N, 3), TelG.PO(nP).CarF.Fast(NBar, 3, 4), TelG.PO(nP).CarF.P(NBar, 2), TelG.PO(nP).CarF.CarAsta(NBar)
+                ReDim TelG.PO(nP).CarF.F(N, 3), TelG.PO(nP).CarF.Fast(NBar, nMaxFasta, 4), TelG.PO(nP).CarF.P(NBar, 2), TelG.PO(nP).CarF.CarAsta(NBar)
                 For i = 1 To NBar
                     ReDim TelG.PO(nP).CarF.CarAsta(i).x0(0), TelG.PO(nP).CarF.CarAsta(i).Fx(0), TelG.PO(nP).CarF.CarAsta(i).Fy(0), TelG.PO(nP).CarF.CarAsta(i).Mz(0)
                 Next
@@ -500,7 +500,7 @@ Module TelRet
 
         'Stampa le caratteristice geometriche del telaio piano nel testo d'uscita
 
-        OutputIntestaz(TxtOut, "TELRET 5.5.e", Info.FI, TelR.Intest)
+        OutputIntestaz(TxtOut, "TELRET " & VersioneProgramma, Info.FI, TelR.Intest)
 
         OutputPiani(TxtOut, TelR.AltVar, TelR.Piani, TelR.Pilastri, TelR.NP, TelR.HI, TelR.H)
 

@@ -342,7 +342,7 @@ Module TelSpa
 
                 C1 = TelG.Car(NumCar)
                 ReDim C1.F(NN, 3) : ReDim C1.P(T, 2)
-                ReDim C1.Fast(T, 3, 4)
+                ReDim C1.Fast(T, nMaxFasta, 4)
                 ReDim C1.CarAsta(T)
                 For P = 1 To T
                     ' Every member gets zero-length arrays, so CarAsta(P) can be indexed even
@@ -2513,7 +2513,7 @@ ProssimoPilGen:
         Dim TelG As TelaioGen
         Dim TelR As TelaioRet
 
-        Call OutputIntestaz(TxtOut, "TELSPA 5.5.e", Info.FI, TelS.Intest)
+        Call OutputIntestaz(TxtOut, "TELSPA " & VersioneProgramma, Info.FI, TelS.Intest)
 
         Call OutputPosTelai(TxtOut, TelS.TZ, TelS.TipoTel, TelS.X0, TelS.Y0, TelS.Alfa)
         AggiungiRiga(TxtOut, "")
