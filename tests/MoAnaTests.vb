@@ -140,8 +140,7 @@ Public Class MoAnaTests
         Assert.True(HaRiga(Txt, "S = SS x ST =  1.320")) : Assert.True(HaRiga(Txt, "ordinata minima =  0.200"))
     End Sub
 
-    ' The items of a data text in a local text, read as the start reads a data file: the global
-    ' TxtInp is shared with the test classes that xunit runs in parallel.
+    ' The items of a data text in a local text, read as the start reads a data file.
     Private Shared Function Voci(ByVal Dati As String) As Testo
         Dim T As New Testo, F As String = IO.Path.GetTempFileName()
         IO.File.WriteAllText(F, Dati)

@@ -1,4 +1,4 @@
-' TELGEN jobs run as the start runs them: LeggiDatiGen -> EseguiCalcoloGen -> StampaGen on a data
+' TELGEN data files run as the start runs them: LeggiDatiGen -> EseguiCalcoloGen -> StampaGen on a data
 ' text. Expected numbers come from closed forms or from an independent plane-frame solver (numpy:
 ' hinges and springs as released rotations, rigid ends and Winkler soil by a fine subdivision).
 Public Class TelGenTests
@@ -39,7 +39,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 1: every member type, an elastic support, two traverses, column-line labels and all
+    ' Every member type, an elastic support, two traverses, column-line labels and all
     ' three kinds of load (concentrated member loads given out of order, a fourth one ignored).
     Private Const Telaio As String =
         """TELGEN 5.5"" ""tipi di asta"" 8 11 2  1 3" & vbLf &
@@ -82,7 +82,7 @@ Public Class TelGenTests
         Assert.True(HaRiga(TxtOut, "  7       12.00        0.00       1CC     0  p 3", "1.0000E+05  5.0000E+04"))
     End Sub
 
-    ' Job 1, closed forms: cantilever with a tip load and a fixed beam under q (two members).
+    ' Cantilever with a tip load and a fixed beam under q (two members).
     Private Const Mensola As String =
         """TELGEN 5.5"" ""forme chiuse"" 5 3 0  1 2" & vbLf &
         "0 0 111  3 0 000  0 -5 111  3 -5 000  6 -5 111  SISINT  30000 0.2  R 0.30 0.50 1  R 0.30 0.60 1" & vbLf &
@@ -102,7 +102,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 7: with shear deformation the tip moves PL^3/3EI + PL/(G A/chi), G = E/2(1+nu).
+    ' With shear deformation the tip moves PL^3/3EI + PL/(G A/chi), G = E/2(1+nu).
     <Fact>
     Public Sub DeformazioneATaglio()
         Esegui(Mensola, DefTag:=True)
@@ -116,7 +116,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 2: MV, MNV1 (N from tension to compression), N1 and N2 domains on the portal.
+    ' MV, MNV1 (N from tension to compression), N1 and N2 domains on the portal.
     Private Const Domini As String =
         """TELGEN 5.5"" ""domini"" 4 3 1  1 2 NRES 4" & vbLf &
         "0 0 111  6 0 111  0 3 000  6 3 000  3 4 0  SISINT  30000 0.2  R 0.30 0.50 1  R 0.30 0.60 1" & vbLf &
@@ -168,7 +168,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 3: two modes against the eigenproblem of the condensed stiffness, SRSS, CQC, -outmod.
+    ' Two modes against the eigenproblem of the condensed stiffness, SRSS, CQC, -outmod.
     <Fact>
     Public Sub AnalisiModaleSRSSeCQC()
         Esegui(DuePiani)
@@ -195,8 +195,8 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 4 and the one-storey period: an imposed 1 mm gives the storey stiffness k, and the
-    ' modal case of the same frame has T = 2 pi sqrt(m/k).
+    ' Imposed displacements and the one-storey period: an imposed 1 mm gives the storey
+    ' stiffness k, and the modal case of the same frame has T = 2 pi sqrt(m/k).
     <Fact>
     Public Sub SpostamentiImpostiEPeriodo()
         Esegui(Portale & """sp"" SP 1" & vbLf & """mo"" MO 1 20  1 3  0 0.25  0.5 0.625  2 0.156")
@@ -213,7 +213,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 6: format 5.1 (optional load titles, M=n modal record) and 3.0 (one E, no materials,
+    ' Format 5.1 (optional load titles, M=n modal record) and 3.0 (one E, no materials,
     ' generic section without label) give the results of the current format.
     <Fact>
     Public Sub FormatiFinoAlla51()
@@ -239,7 +239,7 @@ Public Class TelGenTests
     End Sub
 
     '============================================================================================
-    ' Job 8: the echo of each datum and the tables the start writes (.ast, .spn, .spo).
+    ' The echo of each datum and the tables the start writes (.ast, .spn, .spo).
     <Fact>
     Public Sub EcoETabelle()
         Esegui(Portale & """fo"" FO 1 0 1  3 10 0 0  3 0 -20" & vbLf & """sp"" SP 1" & vbLf & """v"" FO 1 0 0  4 0 -10 0")

@@ -1,4 +1,4 @@
-' TELRET jobs as the start runs them: LeggiDatiRet -> EseguiCalcoloGen -> ConvRisultatiRet -> StampaRet.
+' TELRET data files run as the start runs them: LeggiDatiRet -> EseguiCalcoloGen -> ConvRisultatiRet -> StampaRet.
 ' Reference numbers: the same frames written as TELGEN files give the same values, and a numpy
 ' stiffness solver (rigid ends as stiff members, Winkler soil as 400 springs per span) agrees.
 Public Class TelRetTests
