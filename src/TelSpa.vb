@@ -14,14 +14,14 @@ Module TelSpa
         Dim j, k, l, m As Double
         Dim T, S, i, ID, NZ, PZ, PSZ, IZ As Integer
         Dim Z, P, Z1 As Short
-        Dim TZ, NumCar, NN, NodoTelaio As Integer
+        Dim TZ, NumCar, NN, PilNodo As Integer
         Dim TelG As TelaioGen
         Dim TelR As TelaioRet
         Dim C1 As CarGen
         Dim C1r As CarRet
         Dim TipoAna As Short
         Dim SiglaTemp As String
-        Dim IsCarSpa, LetturaBloccata As Boolean
+        Dim MoAn, LetturaBloccata As Boolean
         Dim ContaModi As Integer
 
         Call InputIntestaz(TxtInp, TxtEco, Info.Prog, Info.Vers, TelS.Intest, ER)
@@ -162,8 +162,8 @@ Module TelSpa
                         For i = 1 To NN
                             If TelG.SiglaN(i) <> "" Then
                                 ' bisogna costruire nuovamente la tabella dei pilastri
-                                NodoTelaio = Right(TelG.SiglaN(i), Len(TelG.SiglaN(i)) - 1)
-                                Call AggiungiPil_inTab(NodoTelaio, TelS.nPilSpa, TelS.NumerPil, TelS.SeqPil)
+                                PilNodo = Right(TelG.SiglaN(i), Len(TelG.SiglaN(i)) - 1)
+                                Call AggiungiPil_inTab(PilNodo, TelS.nPilSpa, TelS.NumerPil, TelS.SeqPil)
                             End If
                         Next i
                     End If
@@ -189,7 +189,7 @@ Module TelSpa
                     ' lettura dei dati introduttivi del telaio
                     Call InputIndRet1(TxtInp, TxtEco, TelR.Pilastri, TelR.Piani, ER)
                     If ER = True Then Exit Sub
-                    NZ = TelR.Pilastri : PZ = TelR.Piani : If ER = True Then Exit Sub
+                    NZ = TelR.Pilastri : PZ = TelR.Piani
 
                     Call InputIndRet2(TxtInp, TxtEco, Info.Vers, Info.DefEst, TelR.Wnkl, TelR.TraRig, ER)
                     If ER = True Then Exit Sub
@@ -384,16 +384,16 @@ Module TelSpa
             If Val(Info.Vers) <= 5.1 Then
                 SiglaTemp = Val(PrelevaStringa(TxtInp, ER))
                 If Val(SiglaTemp) > 1 Then
-                    IsCarSpa = True
+                    MoAn = True
                 Else
-                    IsCarSpa = False
+                    MoAn = False
                 End If
-                If IsCarSpa = True Then
+                If MoAn = True Then
                     TipoAna = 2
                 End If
                 Call DecrementaRiga(TxtInp, 1, ER)
             Else
-                Call InputTipoAnalisi(TxtInp, TxtEco, TipoAna, LetturaBloccata, IsCarSpa, ContaModi, Info.Vers, ER)
+                Call InputTipoAnalisi(TxtInp, TxtEco, TipoAna, LetturaBloccata, MoAn, ContaModi, Info.Vers, ER)
                 If ER = True Then Exit Do
             End If
             TelS.Car(NumCar).TipoAna = TipoAna
@@ -520,7 +520,7 @@ Module TelSpa
         Dim Ris As RisultatiSpa
         Dim RisG As RisultatiGen
         Dim C1 As CarGen
-        Dim AlfaRad, CosAlfa, SenAlfa, ForzaOrizz As Double
+        Dim AlfaRad, CosAlfa, SenAlfa, Braccio As Double
         Dim j1, j2, j3 As Short
         Dim Fa, FaMod As Double
         Dim nMod As Integer
@@ -866,7 +866,7 @@ Module TelSpa
                     CosAlfa = System.Math.Cos(AlfaRad) : SenAlfa = System.Math.Sin(AlfaRad)
                     ' This is the same lever arm e as in FormaMatSpa, so frame forces are
                     ' projected with the factors used to build Kss.
-                    ForzaOrizz = TelS.X0(Z) * SenAlfa - TelS.Y0(Z) * CosAlfa
+                    Braccio = TelS.X0(Z) * SenAlfa - TelS.Y0(Z) * CosAlfa
 
                     For i = 1 To Ntr
                         ' Traverse i belongs to floor CorTrImp(i). Frames sharing a floor add
@@ -876,7 +876,7 @@ Module TelSpa
                         Ris.Rs(j1) = Ris.Rs(j1) + Neta(i) * CosAlfa
                         Ris.Rs(j2) = Ris.Rs(j2) + Neta(i) * SenAlfa
                         If Info.NoRotImp = False Then
-                            Ris.Rs(j3) = Ris.Rs(j3) + Neta(i) * ForzaOrizz
+                            Ris.Rs(j3) = Ris.Rs(j3) + Neta(i) * Braccio
                         End If
                     Next i
 
@@ -1567,7 +1567,7 @@ ProssimoPilGen:
         Dim Ntr, Nlat, Z, Z1, Z2, Z3, P, P1, P2, P3, PSZ As Short
         Dim AlfaR, ct, st As Double
         Dim A, B, CC, D, E, F As Double
-        Dim ForzaOrizz As Double
+        Dim Braccio As Double
 
         Nlat = TelG.Nlat : Ntr = TelG.Ntr
         PSZ = TelS.PSZ
@@ -1578,7 +1578,7 @@ ProssimoPilGen:
         ' This is the lever arm e of the frame line about the origin. Example: Alfa = 90 and
         ' X0 = 6 give cos ≈ 0, sin = 1 and e = 6, so the frame feeds only the y and rotation
         ' terms. Alfa = 0 and Y0 = 4 give e = -4.
-        ForzaOrizz = TelS.X0(T) * st - TelS.Y0(T) * ct
+        Braccio = TelS.X0(T) * st - TelS.Y0(T) * ct
 
         ' inizio ciclo di calcolo elementi matrice impalcati per traverso rigido
         For Z = 1 To Ntr
@@ -1590,10 +1590,10 @@ ProssimoPilGen:
                 P1 = TelG.CorTrImp(P) : P2 = P1 + PSZ : P3 = P1 + 2 * PSZ
                 A = KTT(Z, P) * ct ^ 2
                 B = KTT(Z, P) * st * ct
-                CC = KTT(Z, P) * ForzaOrizz * ct
+                CC = KTT(Z, P) * Braccio * ct
                 D = KTT(Z, P) * st ^ 2
-                E = KTT(Z, P) * ForzaOrizz * st
-                F = KTT(Z, P) * ForzaOrizz ^ 2
+                E = KTT(Z, P) * Braccio * st
+                F = KTT(Z, P) * Braccio ^ 2
                 Kss(Z1, P1) = Kss(Z1, P1) + A
                 Kss(Z2, P2) = Kss(Z2, P2) + D
                 Kss(Z3, P3) = Kss(Z3, P3) + F
@@ -1624,7 +1624,7 @@ ProssimoPilGen:
                 P1 = TelG.CorNoGra(P - Ntr)
                 A = KTT(Z, P) * ct
                 D = KTT(Z, P) * st
-                F = KTT(Z, P) * ForzaOrizz
+                F = KTT(Z, P) * Braccio
 
                 Ksp(Z1, P1) = Ksp(Z1, P1) + A
                 Ksp(Z2, P1) = Ksp(Z2, P1) + D
@@ -1942,7 +1942,7 @@ ProssimoPilGen:
     Public Sub InserisciNodiGraticcio(ByVal NodFond As Short, ByVal F_pil() As Integer, ByVal PilZ As Integer,
                                       ByRef PilGr() As Integer, ByRef ER As Integer)
 
-        Dim I, J, Ultimo_pxa As Short
+        Dim I, J, UltimoPil As Short
 
         ' trasferimento dei nodi in fondazione dal telaio al graticcio
 
@@ -1952,8 +1952,8 @@ ProssimoPilGen:
         J = Cerca(-1, PilGr)
 
         ' ciclo di inserimento nuovi nodi in PilGr
-        If J = 0 Then Ultimo_pxa = PilZ Else Ultimo_pxa = J - 1
-        ' Ultimo_pxa is the last filled slot: PilZ when no -1 is left, otherwise the slot
+        If J = 0 Then UltimoPil = PilZ Else UltimoPil = J - 1
+        ' UltimoPil is the last filled slot: PilZ when no -1 is left, otherwise the slot
         ' before the first -1.
         For I = 1 To NodFond
             ' J = posizione del nodo nella tabella d'appoggio
@@ -1961,9 +1961,9 @@ ProssimoPilGen:
             If J = 0 Then
                 ' il nodo corrente non e' presente
 
-                If Ultimo_pxa < PilZ Then
-                    Ultimo_pxa = Ultimo_pxa + 1
-                    PilGr(Ultimo_pxa) = F_pil(I)
+                If UltimoPil < PilZ Then
+                    UltimoPil = UltimoPil + 1
+                    PilGr(UltimoPil) = F_pil(I)
                 Else
                     MsgBox("Esecuzione interrotta: I pilastri appartenenti al graticcio sono più di quanto indicato",
                            MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Errore durante la lettura dati")
@@ -2203,10 +2203,10 @@ ProssimoPilGen:
 
         Dim B, K, N1, N2, N3 As Short
 
-        Dim Pro As Double = Alfa * Math.PI / 180
-        Dim ct As Double = System.Math.Cos(Pro)
-        Dim st As Double = System.Math.Sin(Pro)
-        Dim ForzaO As Double = X0 * st - Y0 * ct
+        Dim AlfaR As Double = Alfa * Math.PI / 180
+        Dim ct As Double = System.Math.Cos(AlfaR)
+        Dim st As Double = System.Math.Sin(AlfaR)
+        Dim Braccio As Double = X0 * st - Y0 * ct
 
         ' *** calcolo delle rotazioni nodali ***
 
@@ -2216,7 +2216,7 @@ ProssimoPilGen:
         ' 0.001, the traverse moves 0.01 - 0.004 = 0.006.
         For K = 1 To Ntr
             N1 = CorTrImp(K) : N2 = N1 + PSZ : N3 = N2 + PSZ
-            Rt(K) = Rs(N1) * ct + Rs(N2) * st + Rs(N3) * ForzaO
+            Rt(K) = Rs(N1) * ct + Rs(N2) * st + Rs(N3) * Braccio
         Next K
 
         For K = Ntr + 1 To Nlat
@@ -2493,12 +2493,10 @@ ProssimoPilGen:
         ElseIf CarS.TipoAna = 2 Then
             AggiungiRiga(TxtOut, "")
             AggiungiRiga(TxtOut, "ANALISI MODALE")
-            Dim Fis1 As String
             Call OutputMasseSpa(TxtOut, TelS.PSZ, CarS.Xm, CarS.Ym, CarS.Mas, CarS.Mro)
             AggiungiRiga(TxtOut, "")
             AggiungiRiga(TxtOut, "")
-            Fis1 = "Angolo sisma =### gradi"
-            AggiungiRiga(TxtOut, NumFormat(Fis1, CarS.AngSisma))
+            AggiungiRiga(TxtOut, NumFormat("Angolo sisma =### gradi", CarS.AngSisma))
 
             Call OutputSpettro(TxtOut, CarS.Spettro)
 
@@ -2590,7 +2588,7 @@ ProssimoPilGen:
         Dim CarS As CarSpa
         Dim RisS As RisultatiSpa
         Dim FModS As FormaModaleSpa
-        Dim WnkTempMod, RignoVirtMod As Boolean
+        Dim WnkTempMod, VCedTempMod As Boolean
         Dim PrimaRigaVirtuale As Short
         Dim Vuoto1, Vuoto2, Vuoto3 As Double
 
@@ -2615,8 +2613,8 @@ ProssimoPilGen:
                 Call OutputSpostSpa(TxtOut, TelS.PSZ, RisS.Rs)
 
                 Dim WnkTemp As Boolean
-                Dim RignoVirt As Boolean
-                WnkTemp = False : RignoVirt = False
+                Dim VCedTemp As Boolean
+                WnkTemp = False : VCedTemp = False
                 For J = 1 To TelS.TZ
                     TelG = TelS.TelG(J) : TelR = TelS.TelR(J)
                     SovrRr = TelG.Ris(C)
@@ -2626,25 +2624,24 @@ ProssimoPilGen:
                     AggiungiRiga(TxtOut, "TELAIO N. " & J)
                     If TelS.TipoTel(J) = "G" Then
 
-                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTemp, RignoVirt, False)
+                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTemp, VCedTemp, False)
 
                     ElseIf TelS.TipoTel(J) = "R" Then
 
                         Ris = TelR.Ris(C)
-                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTemp, RignoVirt)
+                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTemp, VCedTemp)
 
                     End If
                 Next J
                 ' output delle tabelle dei pilastri
                 Call StampaTabPil(TxtOut, Info.SistInt, TelS.nPilSpa, TelS.PSZ, TelS.NumerPil, TelS.SeqPil, TelS.TabPil(C))
-                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, RignoVirt, WnkTemp,
+                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, VCedTemp, WnkTemp,
                                    Info.NoRotImp)
             ElseIf CarS.TipoAna = 2 Then
 
                 FModS = TelS.FMod(C)
-                CarS = TelS.Car(C)
 
-                Dim Forz_X(PSZ), Forz_Y(PSZ), MomZ(PSZ), Movment(3 * PSZ) As Double
+                Dim Forz_X(PSZ), Forz_Y(PSZ), MomZ(PSZ), Movim(3 * PSZ) As Double
 
                 For M = 1 To CarS.nMod
 
@@ -2659,13 +2656,13 @@ ProssimoPilGen:
                     For I = 1 To PSZ
                         Forz_X(I) = FModS.Fsx(I, M) : Forz_Y(I) = FModS.Fsy(I, M)
                         MomZ(I) = FModS.Msz(I, M)
-                        Movment(I) = FModS.Rs(I, M)
-                        Movment(I + PSZ) = FModS.Rs(I + PSZ, M)
-                        Movment(I + 2 * PSZ) = FModS.Rs(I + 2 * PSZ, M)
+                        Movim(I) = FModS.Rs(I, M)
+                        Movim(I + PSZ) = FModS.Rs(I + PSZ, M)
+                        Movim(I + 2 * PSZ) = FModS.Rs(I + 2 * PSZ, M)
                     Next I
 
                     Call OutputForzeSpa(TxtOut, Info.SistInt, PSZ, CarS.Xm, CarS.Ym, Forz_X, Forz_Y, MomZ)
-                    Call OutputSpostSpa(TxtOut, PSZ, Movment)
+                    Call OutputSpostSpa(TxtOut, PSZ, Movim)
 
                 Next M
 
@@ -2700,11 +2697,11 @@ ProssimoPilGen:
                         Else
 
                             If TelS.TipoTel(J) = "G" Then
-                                StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod,
+                                StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, VCedTempMod,
                                                  False)
                             ElseIf TelS.TipoTel(J) = "R" Then
                                 Ris = TelR.FMod(C).Rmod(M)
-                                StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                                StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, VCedTempMod)
                             End If
                         End If
 
@@ -2719,7 +2716,7 @@ ProssimoPilGen:
 
                     If TelS.TipoTel(J) = "G" Then
                         Dim Inizio As Integer = TxtOut.NumRighe
-                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, RignoVirtMod, True)
+                        StampaRisultTelG(TxtOut, TelS.TipoTel(J), TelG, SovrRr, WnkTempMod, VCedTempMod, True)
                         ' rimozione delle azioni sui vincoli mutui dall'inviluppo
                         Dim i2 As Short
                         Dim fTrovato As Boolean = False
@@ -2741,14 +2738,14 @@ ProssimoPilGen:
                             For Each Riga As String In Resto : AggiungiRiga(TxtOut, Riga) : Next
                         End If
                     ElseIf TelS.TipoTel(J) = "R" Then
-                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, RignoVirtMod)
+                        StampaRisultTelR(TxtOut, TelS.TipoTel(J), TelG, SovrRr, TelR, Ris, WnkTempMod, VCedTempMod)
                     End If
 
                 Next J
 
                 ' output delle tabelle dei pilastri
                 Call StampaTabPil(TxtOut, Info.SistInt, TelS.nPilSpa, TelS.PSZ, TelS.NumerPil, TelS.SeqPil, TelS.TabPil(C))
-                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, RignoVirtMod, WnkTempMod,
+                Call OutputIpotesi(TxtOut, TelS.ExistRet, Info.DefEst Or TelS.PilZ > 0, Info.DefTag, VCedTempMod, WnkTempMod,
                                    Info.NoRotImp)
 
             End If
