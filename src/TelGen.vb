@@ -71,22 +71,22 @@ Module TelGen
             TelG.nCar = 0
             TelG.nPO = 0
             Dim IntestC As String = ""
-            Dim E_OK As Boolean = False
-            Dim Mosta As Boolean = False
+            Dim PushOv As Boolean = False
+            Dim MoAn As Boolean = False
             Dim nMod As Short = 0
             Dim TipoAna As Short
             ' Each block after the geometry is either a linear load case or a pushover, chosen by
-            ' E_OK; blocks are read until no data remain.
+            ' PushOv; blocks are read until no data remain.
             Do Until Not AncoraDati(TxtInp, 1)
                 InputIntestCar(TxtInp, TxtEco, IntestC, Info.Vers, ER)
                 ' Files at format version 5.1 or lower are read with the older routines; Val gives
                 ' 0 for a non-numeric version, which also selects them.
                 If Val(Info.Vers) <= 5.1 Then
-                    InputTipoAnalisi51Gen(TxtInp, TxtEco, TipoAna, E_OK, Mosta, nMod, ER)
+                    InputTipoAnalisi51Gen(TxtInp, TxtEco, TipoAna, PushOv, MoAn, nMod, ER)
                 Else
-                    InputTipoAnalisi(TxtInp, TxtEco, TipoAna, E_OK, Mosta, nMod, Info.Vers, ER)
+                    InputTipoAnalisi(TxtInp, TxtEco, TipoAna, PushOv, MoAn, nMod, Info.Vers, ER)
                 End If
-                If Not E_OK Then
+                If Not PushOv Then
                     'Schema di carico
                     TelG.nCar += 1
                     Dim IP As Integer = TelG.nCar
@@ -102,7 +102,7 @@ Module TelGen
                     ReDim TelG.Car(IP).Mas(0)
                     TelG.IntestCar(IP) = IntestC
                     TelG.Car(IP).TipoAna = TipoAna
-                    TelG.Car(IP).MoAn = Mosta
+                    TelG.Car(IP).MoAn = MoAn
                     If Val(Info.Vers) <= 5.1 Then
                         TelG.Car(IP).nMod = nMod
                         InputCarGen51(TxtInp, TxtEco, TelG.Car(IP).MoAn, M, N, O, Info.SistInt, TelG.Car(IP).QN, TelG.Car(IP).QA, TelG.Car(IP).F, TelG.Car(IP).P, TelG.Car(IP).Mas, TelG.Car(IP).Spettro, ER)
@@ -137,7 +137,7 @@ Module TelGen
                     If ER Then Exit Sub
                     InputMasseGen(TxtInp, TxtEco, O, TelG.PO(IP).Mas, ER)
                     If ER Then Exit Sub
-                    InputSpettro(TxtInp, TxtEco, E_OK, TelG.PO(IP).Spettro, ER)
+                    InputSpettro(TxtInp, TxtEco, PushOv, TelG.PO(IP).Spettro, ER)
                     If ER Then Exit Sub
                     TelG.PO(IP).CarV.TipoAna = 1
                     InputCarGen(TxtInp, TxtEco, TelG.PO(IP).CarV.TipoAna, M, N, O, Info.SistInt, TelG.TipoAsta, TelG.PO(IP).CarV.QN, TelG.PO(IP).CarV.QA, TelG.PO(IP).CarV.QAf, TelG.PO(IP).CarV.F, TelG.PO(IP).CarV.CarAsta, TelG.PO(IP).CarV.Fast, TelG.PO(IP).CarV.P, TelG.PO(IP).CarV.nMod, TelG.PO(IP).CarV.Mas, TelG.PO(IP).CarV.Spettro, TelG.PO(IP).CarV.SpoTrav, ER)
@@ -323,8 +323,8 @@ Module TelGen
                         End If
                         TagAto = RisFor.Vb
                     End If
-                    Dim Avv(TelG.Aste, 2) As Double, AvvF(TelG.Aste, 2) As Double, CrAf(TelG.Aste, 2) As Double
-                    MoltF_AstePO(TelG.Aste, TelG.Res1, TelG.Res2, TelG.PO(ip).Ris(Ksp - 1), RisFor, TelG.PO(ip).Stato, Molt, TipoLim, Avv, AvvF, CrAf)
+                    Dim RhoM(TelG.Aste, 2) As Double, RhoV(TelG.Aste, 2) As Double, RhoN(TelG.Aste, 2) As Double
+                    MoltF_AstePO(TelG.Aste, TelG.Res1, TelG.Res2, TelG.PO(ip).Ris(Ksp - 1), RisFor, TelG.PO(ip).Stato, Molt, TipoLim, RhoM, RhoV, RhoN)
                     Dim AvvLab As Double = TelG.PO(ip).Dt(Ksp - 1) - TelG.PO(ip).Dt(0)
                     Dim NumPasL As Double = AvvLab + Molt * RisFor.vx(Ntop)
                     If TelG.PO(ip).ModPO = 0 Then
@@ -343,7 +343,7 @@ Module TelGen
                     ' multiplier for this step.
                     DeltaVb = (NumPasL - AvvLab) / RisFor.vx(Ntop)
                     EseguiCalcoloGen_PassoPO(Ksp, DeltaVb, TagAto, Ntop, RisFor, TelG.PO(ip))
-                    AggiornaStatoPO_F(TelG.Aste, Avv, AvvF, CrAf, DeltaVb, TelG.PO(ip).Stato, Vm)
+                    AggiornaStatoPO_F(TelG.Aste, RhoM, RhoV, RhoN, DeltaVb, TelG.PO(ip).Stato, Vm)
                     If Vm Then
                         Dim AzCor As Boolean = ChkAzioniCorr(TelG.Aste, TelG.PO(ip).Stato, TelG.PO(ip).Ris(Ksp), TelG.Res1, TelG.Res2)
                         ' For limit type 4 an extra step with zero multiplier is saved before
@@ -643,7 +643,7 @@ Module TelGen
     Private Sub EseguiCalcoloGen_VbAssegnati(ByVal FI As String, ByVal ag As Double(), ByVal Vb As Double(), ByVal Dt As Double())
         If FI = "" Then Exit Sub
         Dim NVb As Short
-        Dim FO As Short, PB, Dta, agI, VbI As Double, NumV As String()
+        Dim FO As Short, PB, Dta, agI As Double, NumV As String()
         ReDim NumV(0)
         LeggiDati(FI, NumV, NVb)
         FO = FreeFile()
@@ -655,10 +655,9 @@ Module TelGen
             PB = Val(NumV(PassP))
             Do
                 If PB > Vb(NN - 1) And PB < Vb(NN) Then
-                    VbI = PB
                     Dta = ValInterpol(PB, Vb(NN - 1), Vb(NN), Dt(NN - 1), Dt(NN))
                     agI = ValInterpol(PB, Vb(NN - 1), Vb(NN), ag(NN - 1), ag(NN))
-                    Print(FO, agI, VbI, Dta, ControlChars.Cr)
+                    Print(FO, agI, PB, Dta, ControlChars.Cr)
                     Exit Do
                 End If
                 NN = NN + 1
@@ -734,8 +733,8 @@ Module TelGen
         SB = TelG.SB
         Dim TipoAnalisi As Short = CG.TipoAna
         ReDim VetMa(NumTrav)
-        ' A static case with no loads of any kind is solved too: its results are zero, sized as
-        ' the callers read them (the vertical loads of a pushover may be absent).
+        ' A static case with no loads of any kind is solved too: its results are zero and fully
+        ' sized (the vertical loads of a pushover may be absent).
         If TipoAnalisi = 1 Then
             ReDim RG.vx(NumN), RG.vy(NumN), RG.rot(NumN), RG.M1(NumAsta), RG.M2(NumAsta), RG.V1(NumAsta), RG.V2(NumAsta), RG.N1(NumAsta), RG.N2(NumAsta), RG.M1chk(NumAsta), RG.M2chk(NumAsta), RG.V1chk(NumAsta), RG.V2chk(NumAsta), RG.N1chk(NumAsta), RG.N2chk(NumAsta), RG.CarSoll(NumAsta), RG.RigTrasl(NumAsta), RG.fi1(NumAsta), RG.fi2(NumAsta), RG.Delta(NumAsta), RG.ForPia(Ntr), RG.TagPia(Ntr), RG.SpAs(Ntr), RG.SpRe(Ntr), RG.AzSquil(NumN, 3), RG.R(NZ), VTagPi(NZ)
             TermNoto(TelG.TraRig, NumN, NumAsta, TelG.X, TelG.Y, SezCorr.A, SezCorr.I, TelG.Easta, TelG.TipoAsta, TelG.Estr, TelG.NT, TelG.K, TelG.B, TelG.TrRig, TelG.KrMol, TelG.N, CG.P, CG.F, CG.Fast, VTagPi)
@@ -947,12 +946,10 @@ Module TelGen
         Dim FM As FormaModale
         Dim R As RisultatiGen
         ResetTesto(TxtOut)
-        Dim NumN, NumAS, NumT, NumSez, NumMat As Integer
+        Dim NumN, NumAS, NumT As Integer
         NumN = TelG.Nodi
         NumAS = TelG.Aste
         NumT = TelG.Traversi
-        NumSez = SezCorr.NumSez
-        NumMat = MatCorr.NumMat
         StampaGeomGen(TxtOut, Info, TelG, MatCorr, SezCorr, DomRes)
         For I = 1 To TelG.nCar
             StampaCarIntest(TxtOut, TelG.IntestCar(I), TelG.Car(I).TipoAna, I)
@@ -968,7 +965,6 @@ Module TelGen
                 End With
             ElseIf CG.TipoAna = 2 Then
                 FM = TelG.FMod(I)
-                Dim NMod As Integer = CG.nMod
                 For M = 1 To CG.nMod
                     R = FM.RMod(M)
                     With R

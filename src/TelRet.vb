@@ -15,9 +15,9 @@ Module TelRet
         Dim Ca As Integer, NR As Integer
         Dim II As Integer
         Dim nP As Integer
-        Dim Res1 As Double, Res2 As Double 'carichi di snervamento e ultimo per analisi statiche
-        Dim Mas As Double
-        Dim YDmax As Double
+        Dim E1 As Double, G1 As Double 'moduli elastico e tangenziale come letti; E0, G0 quelli usati
+        Dim E0 As Double
+        Dim G0 As Double
         Dim IVert As Integer, IMom As Integer, INod As Integer, IOriz As Integer
         Dim nMod As Integer
         Dim Pt As Integer
@@ -26,7 +26,7 @@ Module TelRet
         Dim NumMat As Integer
         Dim i As Integer, j As Integer
         Dim InfNFor() As Integer
-        Dim N As Integer, NBar As Integer, NTrav As Integer, NBParz As Integer
+        Dim N As Integer, NBar As Integer, NTrav As Integer
         Dim NodoRif As Integer
 
         InputIntestaz(TxtInp, TxtEco, Info.Prog, Info.Vers, TelR.Intest, Er)
@@ -91,13 +91,13 @@ Module TelRet
         If Er Then Exit Sub
 
         If NumMat = 0 Then
-            InputModElast(TxtInp, TxtEco, Info.SistInt, Res1, Res2, Mas, YDmax, Er)
+            InputModElast(TxtInp, TxtEco, Info.SistInt, E1, G1, E0, G0, Er)
             If Er Then Exit Sub
             ' With no material table, slot 1 holds the single material built from the values just
             ' read, with Ni fixed at 0.1. StampaGeomRet relies on this slot when NumMat = 0.
             ReDim MatCorr.E(1), MatCorr.G(1), MatCorr.Ni(1)
-            MatCorr.E(1) = Mas
-            MatCorr.G(1) = YDmax
+            MatCorr.E(1) = E0
+            MatCorr.G(1) = G0
             MatCorr.Ni(1) = 0.1
         Else
             InputMateriali(TxtInp, TxtEco, Info.SistInt, MatCorr.NumMat, MatCorr.E, MatCorr.G, MatCorr.Ni, Er)
@@ -153,7 +153,6 @@ Module TelRet
         TelG.Nodi = N
         TelG.Aste = NBar
         TelG.Traversi = NTrav
-        If TelR.Wnkl Then NBParz = nPilas Else NBParz = 0
 
         ReDim TelG.X(N), TelG.Y(N), TelG.V(N)
         ReDim TelG.KV(0, 0), TelG.NI(N + NTrav)
@@ -196,7 +195,7 @@ Module TelRet
 
             InputIntestCar(TxtInp, TxtEco, intest, Info.Vers, Er)
 
-            Dim Leggipassi As Boolean
+            Dim MoAn As Boolean
             Dim Str As String
 
             ' Inputs up to version 5.1 have no analysis-type record. The fourth value ahead is
@@ -211,14 +210,14 @@ Module TelRet
                 Str = PrelevaStringa(TxtInp, Er)
 
                 If Left(UCase(Str), 1) = "M" Then
-                    Leggipassi = True
+                    MoAn = True
                 ElseIf Val(Str) > 1 Then
-                    Leggipassi = True
+                    MoAn = True
                 Else
-                    Leggipassi = False
+                    MoAn = False
                 End If
 
-                If Leggipassi Then TipoAna = 2
+                If MoAn Then TipoAna = 2
 
                 ' Steps the input back by the four values just inspected, so InputCarRet reads
                 ' them again. Without this, the load data would start four values late.
@@ -226,7 +225,7 @@ Module TelRet
 
             Else
 
-                InputTipoAnalisi(TxtInp, TxtEco, TipoAna, AnaStaPO, Leggipassi, nMod, Info.Vers, Er)
+                InputTipoAnalisi(TxtInp, TxtEco, TipoAna, AnaStaPO, MoAn, nMod, Info.Vers, Er)
 
             End If
 
@@ -261,7 +260,7 @@ Module TelRet
 
                 If Er Then Exit Sub
 
-                TelR.Car(Ca).IVert = IVert : TelR.Car(Ca).IMom = IMom : TelR.Car(Ca).INod = INod : TelR.Car(Ca).IOriz = IOriz : TelR.Car(Ca).MoAn = Leggipassi
+                TelR.Car(Ca).IVert = IVert : TelR.Car(Ca).IMom = IMom : TelR.Car(Ca).INod = INod : TelR.Car(Ca).IOriz = IOriz : TelR.Car(Ca).MoAn = MoAn
 
                 ConverteCarRet(nPilas, nPianit, TelR.Wnkl, TelR.NB, TelR.NF, SezCorr.A, SezCorr.I, TelR.Car(Ca).IVert, TelR.Car(Ca).IMom, TelR.Car(Ca).INod, TelR.Car(Ca).IOriz,
                                TelR.Car(Ca).Q, TelR.Car(Ca).QF, TelR.Car(Ca).MN, TelR.Car(Ca).MNF, TelR.Car(Ca).FYN, TelR.Car(Ca).FYF, TelR.Car(Ca).FX, NTrav, TelG.V, TelG.NI, TelG.Car(Ca).QN, TelG.Car(Ca).QA, TelG.Car(Ca).P, TelG.Car(Ca).F, _
@@ -333,7 +332,7 @@ Module TelRet
 
                 If Er Then Exit Sub
 
-                TelG.PO(nP).CarVret.IVert = IVert : TelG.PO(nP).CarVret.IMom = IMom : TelG.PO(nP).CarVret.INod = INod : TelG.PO(nP).CarVret.IOriz = IOriz : TelG.PO(nP).CarVret.MoAn = Leggipassi
+                TelG.PO(nP).CarVret.IVert = IVert : TelG.PO(nP).CarVret.IMom = IMom : TelG.PO(nP).CarVret.INod = INod : TelG.PO(nP).CarVret.IOriz = IOriz : TelG.PO(nP).CarVret.MoAn = MoAn
 
                 If TelG.PO(nP).TipoPO = 1 Then
                     InputForPO(TxtInp, TxtEco, "R", N, NTrav, TelG.NodTrav, TelG.PO(nP).CarF, Er)
@@ -393,10 +392,7 @@ Module TelRet
 
         'Converte i risultati ottenuti con TelG in formato "telaio retto"
 
-        Dim nPil As Integer = TelR.Pilastri
-        Dim nPian As Integer = TelR.Piani
 
-        Dim NTrav As Integer = TelG.Traversi
         Dim N As Integer = TelG.Nodi
 
 
@@ -531,9 +527,7 @@ Module TelRet
 
         Dim NTrav As Integer
         Dim nPil As Integer = TelR.Pilastri, nPian As Integer = TelR.Piani
-        Dim NumSez As Integer = SezCorr.NumSez
         Dim N As Integer = TelG.Nodi
-        Dim NumMat As Integer = MatCorr.NumMat
         Dim Ca As Short
 
         NTrav = TelG.Traversi
