@@ -38,7 +38,6 @@ Module ProGen
         For k = 1 To KZ
             NT = NT + 1
             N = N + 1
-            F(NI(NT), 1) = F(NI(NT), 1)
             ' The first entry of each run is read without a zero test, so every traverso must list
             ' at least one node.
             Forza(N) = F(NI(NT), 1)
@@ -179,7 +178,7 @@ Module ProGen
         ' Introduzione delle azioni correttive e ricalcolo dei risultati
         '              vvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvvv
         '============================================================================================
-        Dim rig As Boolean, Ris3 As Definizioni.RisultatiGen, ChkAzCorrett As Boolean, A As Short, i As Integer, J As Integer
+        Dim rig As Boolean, Ris3 As Definizioni.RisultatiGen, ChkAzCorrett As Boolean, A As Short, i As Integer, ErCod As Integer
         ' Applies the corrective actions for step Passo and re-solves until the hinge state stops
         ' changing or nIterMax passes are used. PO.Stato and PO.Ris(Passo) are left as they were
         ' when no corrective action is found or when the solve call reports an error.
@@ -237,11 +236,11 @@ Module ProGen
                 ' ... cambio il tipo delle aste che hanno formato la cerniera:
                 DefinisciAsta_PO(TelG.Aste, StatoA, TipoAsta_ini, KrMol_ini, TelG.TipoAsta, TelG.NT, TelG.KrMol)
                 '... ricalcolcolo la matrice di rigidezza del sistema
-                J = 0
-                CalcoloGen_1_MatRig(TelG, "", J)
-                ' A nonzero J from the stiffness build sets ER and returns at once, as a solve
+                ErCod = 0
+                CalcoloGen_1_MatRig(TelG, "", ErCod)
+                ' A nonzero ErCod from the stiffness build sets ER and returns at once, as a solve
                 ' error does, before any write-back to PO.
-                If J Then ER = True : Exit Sub
+                If ErCod Then ER = True : Exit Sub
                 ReDim RisF.R(0)
                 ReDim RisF.SpAs(0)
                 ReDim RisF.SpRe(0)
@@ -263,9 +262,9 @@ Module ProGen
                 ReDim RisF.fi1(0)
                 ReDim RisF.fi2(0)
                 ReDim RisF.Delta(0)
-                CalcoloGen_2_Risol(Definizioni.Info, TelG, CarF, RisF, FM, True, J)
+                CalcoloGen_2_Risol(Definizioni.Info, TelG, CarF, RisF, FM, True, ErCod)
                 ' A solve error returns at once, before any write-back to PO.
-                If J Then ER = True : Exit Sub
+                If ErCod Then ER = True : Exit Sub
                 ReDim Ris3.R(0)
                 ReDim Ris3.SpAs(0)
                 ReDim Ris3.SpRe(0)
@@ -521,7 +520,7 @@ Module ProGen
     '============================================================================================
     Public Sub InputAsteGen(ByRef tInp As Definizioni.Testo, ByRef tEco As Definizioni.Testo, ByVal IZ As Integer, ByVal JZ As Integer, ByVal LZ As Integer, ByVal nDom As Integer, ByRef Estr(,) As Integer, ByRef NT() As Integer, ByRef TA() As String, ByRef Wnkl As Boolean, ByRef B() As Double, ByRef K() As Double, ByRef TraRig As Boolean, ByRef TrRig(,) As Double, ByRef MolRot As Boolean, ByRef KrMol(,) As Double, ByRef Dom(,) As Integer, ByRef ER As Integer)
         '============================================================================================
-        Dim A As Short, J As Short, S As String, L As Short, Sa As String, R As Short, Nt1 As Short
+        Dim A As Short, J As Short, S As String, L As Short, Sa As String, Nt1 As Short
         ' Reads JZ member records. The flags are reset first so that they reflect only these
         ' members.
         Wnkl = False : TraRig = False : MolRot = False
@@ -537,11 +536,9 @@ Module ProGen
             If (Sa = "T" Or Sa = "W" Or Sa = "C1" Or Sa = "C2" Or Sa = "P" Or Sa = "M1" Or Sa = "M2" Or Sa = "M" Or Sa = "TR" Or Sa = "WR") Then
                 S = S & "   tipo asta """ & Sa & """  - estremi:  "
                 TA(A) = Sa
-                R = 2
-                For L = 1 To R : Estr(A, L) = Val(InpOut.PrelevaStringa(tInp, ER)) : S = S & Str(Estr(A, L)) : Next
+                For L = 1 To 2 : Estr(A, L) = Val(InpOut.PrelevaStringa(tInp, ER)) : S = S & Str(Estr(A, L)) : Next
                 NT(A) = Val(InpOut.PrelevaStringa(tInp, ER)) : S = S & "    tipo di sezione " & NT(A)
             Else
-                R = 2
                 Estr(A, 1) = Val(Sa)
                 Estr(A, 2) = Val(InpOut.PrelevaStringa(tInp, ER))
                 TA(A) = UCase(InpOut.PrelevaStringa(tInp, ER))
@@ -768,7 +765,7 @@ Module ProGen
         '============================================================================================
         Dim I As Integer, J As Integer, X As Double, Y As Double, Fxa As Double, Xa As Double
         Dim Px As Double, Py As Double, Pxa As Double, Pya As Double, s As String
-        Dim N As Double, A As Integer
+        Dim Ma As Double, A As Integer
         ' In this format QN and QA are read together, and a modal analysis may not be combined
         ' with any nodal or member load.
         QN = Val(InpOut.PrelevaStringa(tInp, ER)) : QA = Val(InpOut.PrelevaStringa(tInp, ER))
@@ -784,14 +781,13 @@ Module ProGen
                     I = Val(InpOut.PrelevaStringa(tInp, ER))
                     X = Val(InpOut.PrelevaStringa(tInp, ER))
                     Y = Val(InpOut.PrelevaStringa(tInp, ER))
-                    ' The fourth nodal value is the moment and is echoed as M.
-                    N = Val(InpOut.PrelevaStringa(tInp, ER))
+                    Ma = Val(InpOut.PrelevaStringa(tInp, ER))
                     If I < 1 Or I > IZ Then
                         MsgBox("Esecuzione interrotta: Carico inaccettabile perchè applicato al nodo " & Str(I), _
                                 MsgBoxStyle.Exclamation, "Errore durante l'esecuzione del calcolo") : ER = 1 : Exit Sub
                     End If
-                    F(I, 1) = X : F(I, 2) = Y : F(I, 3) = N
-                    Call Tel2016.EcoDati(tEco, "'---    nodo " & I & "   Fx = " & X & "   Fy = " & Y & "   M = " & N, ER)
+                    F(I, 1) = X : F(I, 2) = Y : F(I, 3) = Ma
+                    Call Tel2016.EcoDati(tEco, "'---    nodo " & I & "   Fx = " & X & "   Fy = " & Y & "   M = " & Ma, ER)
                 Next J
             End If
             If QA Then
@@ -986,7 +982,7 @@ Module ProGen
     '============================================================================================
     Public Sub OutputAsteGen(ByRef Txt As Definizioni.Testo, ByRef SistInt As Boolean, ByRef DefTag As Boolean, ByRef Wnkl As Boolean, ByRef TraRig As Boolean, ByRef MolRot As Boolean, ByRef JZ As Integer, ByRef NT() As Integer, ByRef TA() As String, ByRef Estr(,) As Integer, ByRef FS() As String, ByRef ZB() As Double, ByRef ZH() As Double, ByRef ZA() As Double, ByRef ZAT() As Double, ByRef ZI() As Double, ByRef Zsigla() As String, ByRef Zmat() As Integer, ByRef B() As Double, ByRef K() As Double, ByRef TrRig(,) As Double, ByRef KrMol(,) As Double, ByVal Carp As Boolean, ByVal SA() As Definizioni.SiglaAsta, ByVal nDom As Integer, ByVal Dom(,) As Integer)
         '============================================================================================
-        Dim SS As String, As0 As Integer, J As Integer, L As Integer, ZZd As Double, R As Short, F As String, Ac As Short
+        Dim SS As String, J As Integer, L As Integer, ZZd As Double, R As Short, F As String, Ac As Short
         Dim I As Integer, As1 As Integer
         Call InpOut.AggiungiRiga(Txt, "") : Call InpOut.AggiungiRiga(Txt, "") : Call InpOut.AggiungiRiga(Txt, "")
         Call InpOut.AggiungiRiga(Txt, "DATI RELATIVI ALLE TRAVI") : Call InpOut.AggiungiRiga(Txt, "")
@@ -1012,12 +1008,12 @@ Module ProGen
         Call InpOut.AggiungiRiga(Txt, SS)
         Call InpOut.AggiungiRiga(Txt, "")
         For J = 1 To JZ
-            I = NT(J) : As0 = 2 : F = "###     "
+            I = NT(J) : F = "###     "
             SS = Funzioni.NumFormat(F, J) & TA(J) & " "
             ' One-character types get an extra space so that they line up with two-character
             ' types.
             If Len(TA(J)) <> 2 Then SS = SS & " "
-            For L = 1 To As0
+            For L = 1 To 2
                 F = " ###" : SS = SS & Funzioni.NumFormat(F, Estr(J, L))
             Next L
             SS = SS & "    " & FS(I) & "  "
@@ -1594,7 +1590,7 @@ Module ProGen
         ' Ris2 : risultati + contributo fino allo step
         '============================================================================================
         Dim R As Single, A As Double, L As Double, N_pt As Short, A0 As Double, B As Double, A2 As Double, B2 As Double, A1 As Double, B1 As Double, dd As Integer
-        Dim I As Short, J As Short, N1 As Short, i1 As Short, i2 As Short, j1 As Short, D As Short
+        Dim I As Short, J As Short, nTratti As Short, i1 As Short, i2 As Short, j1 As Short, D As Short
         ' Computes Ris2 = Ris1 + MoltF·RisF for every nodal, member and traverso result. Ris1 is
         ' passed ByVal, so the caller may pass the same variable as Ris2: the copy keeps the old
         ' arrays, and every Ris2 array written here is ReDim'd first.
@@ -1624,19 +1620,19 @@ Module ProGen
             Ris2.fi2(J) = Ris1.fi2(J) + RisF.fi2(J) * MoltF
             ' The number of tracts comes from Ris1, so the step contribution is spread over the
             ' same points as the accumulated results.
-            N1 = Ris1.CarSoll(J).nTratti
-            ReDim Ris2.CarSoll(J).M1(N1), Ris2.CarSoll(J).M2(N1), Ris2.CarSoll(J).V1(N1), Ris2.CarSoll(J).V2(N1), Ris2.CarSoll(J).N1(N1), Ris2.CarSoll(J).N2(N1), Ris2.CarSoll(J).x0(N1)
+            nTratti = Ris1.CarSoll(J).nTratti
+            ReDim Ris2.CarSoll(J).M1(nTratti), Ris2.CarSoll(J).M2(nTratti), Ris2.CarSoll(J).V1(nTratti), Ris2.CarSoll(J).V2(nTratti), Ris2.CarSoll(J).N1(nTratti), Ris2.CarSoll(J).N2(nTratti), Ris2.CarSoll(J).x0(nTratti)
             Ris2.CarSoll(J).qn = Ris1.CarSoll(J).qn : Ris2.CarSoll(J).qv = Ris1.CarSoll(J).qv
             ' Array assignment copies the reference. After this line Ris2.CarSoll(J).x0 and
             ' Ris1.CarSoll(J).x0 are the same array, and the array ReDim'd just above is dropped.
-            For I = 0 To N1 : Ris2.CarSoll(J).x0 = Ris1.CarSoll(J).x0 : Next I
+            For I = 0 To nTratti : Ris2.CarSoll(J).x0 = Ris1.CarSoll(J).x0 : Next I
             Ris2.CarSoll(J).M1(0) = Ris2.M1(J)
-            Ris2.CarSoll(J).M2(N1) = Ris2.M2(J)
+            Ris2.CarSoll(J).M2(nTratti) = Ris2.M2(J)
             Ris2.CarSoll(J).V1(0) = Ris2.V1(J)
-            Ris2.CarSoll(J).V2(N1) = Ris2.V2(J)
+            Ris2.CarSoll(J).V2(nTratti) = Ris2.V2(J)
             Ris2.CarSoll(J).N1(0) = Ris2.N1(J)
-            Ris2.CarSoll(J).N2(N1) = Ris2.N2(J)
-            If N1 > 0 Then
+            Ris2.CarSoll(J).N2(nTratti) = Ris2.N2(J)
+            If nTratti > 0 Then
                 ' The step adds a linear increment between its end values, M1 + (M2 - M1)·x0,
                 ' which equals M1 at x0 = 0 and M2 at x0 = 1. Example: RisF.M1 = 10, RisF.M2 = 30,
                 ' x0 = 0.25 and MoltF = 1 add 15. Shear and axial force are interpolated the same
@@ -1644,7 +1640,7 @@ Module ProGen
                 A = RisF.M2(J) - RisF.M1(J)
                 L = RisF.V2(J) - RisF.V1(J)
                 B = RisF.N2(J) - RisF.N1(J)
-                For I = 0 To N1 - 1
+                For I = 0 To nTratti - 1
                     Ris2.CarSoll(J).M2(I) = Ris1.CarSoll(J).M2(I) + (RisF.M1(J) + A * Ris2.CarSoll(J).x0(I)) * MoltF
                     Ris2.CarSoll(J).V2(I) = Ris1.CarSoll(J).V2(I) + (RisF.V1(J) + L * Ris2.CarSoll(J).x0(I)) * MoltF
                     Ris2.CarSoll(J).N2(I) = Ris1.CarSoll(J).N2(I) + (RisF.N1(J) + B * Ris2.CarSoll(J).x0(I)) * MoltF
@@ -1670,23 +1666,23 @@ Module ProGen
         '============================================================================================
         ' Routine per la Definizione delle rotazioni agli estremi per ogni asta
         '============================================================================================
-        Dim q(3, 2) As Double, F As Short, AG As Short, I As Short, Xa2 As Single, Ya2 As Single, d As Single, sn As Single, cn As Single
-        Dim U1 As Single, U2 As Single, Oz1 As Single, Oz2 As Single, S As Short, N As Single
+        Dim q(3, 2) As Double, F As Short, AG As Short, I As Short, Xin As Single, Yin As Single, d As Single, sn As Single, cn As Single
+        Dim Xfi As Single, Yfi As Single, Oz1 As Single, Oz2 As Single, S As Short, L As Single
         ' Computes the end rotations fi1, fi2 and the elongation Delta of each member. Each is the
         ' sum of the contributions of the end moments with axial force, the uniform load and each
         ' concentrated load, plus the chord rotation from the nodal displacements. Results are
         ' ×1000, like the rotations printed by OutputRisGen.
         For I = 1 To Aste
-            Xa2 = X(Estr(I, 1)) : Ya2 = Y(Estr(I, 1)) : U1 = X(Estr(I, 2)) : U2 = Y(Estr(I, 2))
-            ' N is the member length here, not an axial force, and sn and cn are the sine and
-            ' cosine of its direction. Coincident end nodes make N zero.
-            N = Math.Sqrt((U1 - Xa2) ^ 2 + (U2 - Ya2) ^ 2) : sn = (U2 - Ya2) / N : cn = (U1 - Xa2) / N
+            Xin = X(Estr(I, 1)) : Yin = Y(Estr(I, 1)) : Xfi = X(Estr(I, 2)) : Yfi = Y(Estr(I, 2))
+            ' sn and cn are the sine and cosine of the member direction. Coincident end nodes make
+            ' L zero.
+            L = Math.Sqrt((Xfi - Xin) ^ 2 + (Yfi - Yin) ^ 2) : sn = (Yfi - Yin) / L : cn = (Xfi - Xin) / L
             S = NT(I)
-            Asta.sfMN(M1(I), M2(I), N2(I), N, Easta(I), ZA(S), ZI(S), q)
+            Asta.sfMN(M1(I), M2(I), N2(I), L, Easta(I), ZA(S), ZI(S), q)
             fi1(I) = q(1, 1) : fi2(I) = q(2, 1) : Delta(I) = q(3, 1)
             ' P(I,2)·cn - P(I,1)·sn is the component of the uniform load normal to the axis, and
             ' P(I,2)·sn + P(I,1)·cn is the component along it.
-            Asta.sfQunif(P(I, 2) * cn - P(I, 1) * sn, P(I, 2) * sn + P(I, 1) * cn, N, Easta(I), ZA(S), ZI(S), q)
+            Asta.sfQunif(P(I, 2) * cn - P(I, 1) * sn, P(I, 2) * sn + P(I, 1) * cn, L, Easta(I), ZA(S), ZI(S), q)
             fi1(I) = fi1(I) + q(1, 1) : fi2(I) = fi2(I) + q(2, 1) : Delta(I) = Delta(I) + q(3, 1)
             ' Only Fast(I,0,0) rows are used, so every filled row of Fast must fall within this
             ' count.
@@ -1694,13 +1690,13 @@ Module ProGen
             For F = 1 To AG
                 ' For concentrated loads the axial component is passed first and the normal one
                 ' second, the reverse of the call above.
-                Asta.sfFM(Fast(I, F, 2) * sn + Fast(I, F, 1) * cn, Fast(I, F, 2) * cn - Fast(I, F, 1) * sn, Fast(I, F, 3), Fast(I, F, 4), N, Easta(I), ZA(S), ZI(S), q)
+                Asta.sfFM(Fast(I, F, 2) * sn + Fast(I, F, 1) * cn, Fast(I, F, 2) * cn - Fast(I, F, 1) * sn, Fast(I, F, 3), Fast(I, F, 4), L, Easta(I), ZA(S), ZI(S), q)
                 fi1(I) = fi1(I) + q(1, 1) : fi2(I) = fi2(I) + q(2, 1) : Delta(I) = Delta(I) + q(3, 1)
             Next F
             ' This is the chord rotation: relative displacement normal to the axis divided by the
-            ' length. vx and vy are in mm and N is in m, so d is already the rotation ×1000.
+            ' length. vx and vy are in mm and L is in m, so d is already the rotation ×1000.
             ' Example: 6 mm over 3 m gives d = 2.
-            d = ((vy(Estr(I, 2)) - vy(Estr(I, 1))) * cn - (vx(Estr(I, 2)) - vx(Estr(I, 1))) * sn) / N
+            d = ((vy(Estr(I, 2)) - vy(Estr(I, 1))) * cn - (vx(Estr(I, 2)) - vx(Estr(I, 1))) * sn) / L
             ' The element rotations are scaled by 1000 before d is added, so both terms use the
             ' same unit.
             fi1(I) = fi1(I) * 1000 + d : fi2(I) = fi2(I) * 1000 + d : Delta(I) = Delta(I) * 1000
@@ -1708,36 +1704,36 @@ Module ProGen
     End Sub
     '============================================================================================
     Public Sub SommaModiGen(ByRef Oper As Integer, ByRef JZ As Integer, ByRef NZ As Integer, ByRef R() As Double, ByRef M1() As Double, ByRef M2() As Double, ByRef T1() As Double, ByRef T2() As Double, ByRef N1() As Double, ByRef N2() As Double)
-        Dim K As Integer, J As Integer, jj As Integer, M11() As Double, M22() As Double, T11() As Double, T22() As Double, N11() As Double, N22() As Double
+        Dim K As Integer, J As Integer, jj As Integer
         ' Combines modes as the square root of the sum of squares, keeping the sums in Static
         ' arrays between calls. Oper = 0 resets the sums and adds the first mode, Oper = 1 adds a
         ' further mode, and Oper = 2 takes the roots and writes them into R, M1, M2, T1, T2, N1
         ' and N2. Example: M1 of 30 and -40 in two modes gives 50. Results are never negative, so
         ' signs are lost. Only one combination can be in progress at a time, and each must start
         ' with Oper = 0.
-        Static K2() As Double, K1() As Double, K4() As Double, K3() As Double, K5() As Double, K6() As Double, K7() As Double
+        Static RR() As Double, M11() As Double, M22() As Double, T11() As Double, T22() As Double, N11() As Double, N22() As Double
         If Oper = 0 Then
-            ReDim K2(NZ), K1(JZ), K4(JZ), K3(JZ), K5(JZ), K6(JZ), K7(JZ)
+            ReDim RR(NZ), M11(JZ), M22(JZ), T11(JZ), T22(JZ), N11(JZ), N22(JZ)
         End If
         ' Any Oper other than 0 and 1 takes the roots.
         If Oper <= 1 Then
             'Oper = 0 Or Oper = 1 : somma i quadrati:
-            For K = 1 To NZ : K2(K) = K2(K) + R(K) ^ 2 : Next K
+            For K = 1 To NZ : RR(K) = RR(K) + R(K) ^ 2 : Next K
             For J = 1 To JZ
-                K1(J) = K1(J) + M1(J) ^ 2 : K4(J) = K4(J) + M2(J) ^ 2
-                K3(J) = K3(J) + T1(J) ^ 2 : K5(J) = K5(J) + T2(J) ^ 2
-                K6(J) = K6(J) + N1(J) ^ 2 : K7(J) = K7(J) + N2(J) ^ 2
+                M11(J) = M11(J) + M1(J) ^ 2 : M22(J) = M22(J) + M2(J) ^ 2
+                T11(J) = T11(J) + T1(J) ^ 2 : T22(J) = T22(J) + T2(J) ^ 2
+                N11(J) = N11(J) + N1(J) ^ 2 : N22(J) = N22(J) + N2(J) ^ 2
             Next J
         Else
             'Oper = 2 : estrae le radici:
-            For K = 1 To NZ : K2(K) = Math.Sqrt(K2(K)) : R(K) = K2(K) : Next K
+            For K = 1 To NZ : RR(K) = Math.Sqrt(RR(K)) : R(K) = RR(K) : Next K
             ' After the roots are taken the accumulators hold roots, not squares, so a further
             ' Oper = 1 would mix the two.
             For J = 1 To JZ
-                K1(J) = Math.Sqrt(K1(J)) : K4(J) = Math.Sqrt(K4(J))
-                K3(J) = Math.Sqrt(K3(J)) : K5(J) = Math.Sqrt(K5(J))
-                K6(J) = Math.Sqrt(K6(J)) : K7(J) = Math.Sqrt(K7(J))
-                M1(J) = K1(J) : M2(J) = K4(J) : T1(J) = K3(J) : T2(J) = K5(J) : N1(J) = K6(J) : N2(J) = K7(J)
+                M11(J) = Math.Sqrt(M11(J)) : M22(J) = Math.Sqrt(M22(J))
+                T11(J) = Math.Sqrt(T11(J)) : T22(J) = Math.Sqrt(T22(J))
+                N11(J) = Math.Sqrt(N11(J)) : N22(J) = Math.Sqrt(N22(J))
+                M1(J) = M11(J) : M2(J) = M22(J) : T1(J) = T11(J) : T2(J) = T22(J) : N1(J) = N11(J) : N2(J) = N22(J)
             Next J
         End If
     End Sub
