@@ -13,7 +13,7 @@ Partial Module ProCom
                                 ByRef V2() As Double, _
                                 ByRef M2() As Double, _
                                 ByRef CarSoll() As CarSollGen)
-        Dim ToRad As Double, j As Integer, i As Short
+        Dim Alfa As Double, j As Integer, i As Short
         Dim X1 As Double, X2 As Double, Y1 As Double, Y2 As Double
         Dim V1i As Double
         Dim qv As Double, qn As Double, Xi As Double, dXi As Double
@@ -36,11 +36,11 @@ Partial Module ProCom
             Y1 = Y(Estr(j, 1))
             Y2 = Y(Estr(j, 2))
             CarSoll(j).x0(NT) = Sqrt((X2 - X1) ^ 2 + (Y2 - Y1) ^ 2)
-            ToRad = Atan2(Y2 - Y1, X2 - X1)
+            Alfa = Atan2(Y2 - Y1, X2 - X1)
             ' Global distributed loads Px and Py are rotated into member axes, with qv transverse
             ' and qn axial, using the angle from node 1 to node 2.
-            CarSoll(j).qv = -CarAsta(j).Px * Sin(ToRad) + CarAsta(j).Py * Cos(ToRad)
-            CarSoll(j).qn = -(CarAsta(j).Px * Cos(ToRad) + CarAsta(j).Py * Sin(ToRad))
+            CarSoll(j).qv = -CarAsta(j).Px * Sin(Alfa) + CarAsta(j).Py * Cos(Alfa)
+            CarSoll(j).qn = -(CarAsta(j).Px * Cos(Alfa) + CarAsta(j).Py * Sin(Alfa))
             If NT > 0 Then
                 V1i = CarSoll(j).V1(0)
                 Xi = 0
@@ -59,16 +59,16 @@ Partial Module ProCom
                     ' At each concentrated load the shear and axial force jump by its rotated
                     ' components, and the moment jumps by Mz. The last segment ends at x0(NT), the
                     ' member length, with the end values set above.
-                    CarSoll(j).V1(i + 1) = CarSoll(j).V2(i) - CarAsta(j).Fx(i + 1) * Sin(ToRad) + CarAsta(j).Fy(i + 1) * Cos(ToRad)
+                    CarSoll(j).V1(i + 1) = CarSoll(j).V2(i) - CarAsta(j).Fx(i + 1) * Sin(Alfa) + CarAsta(j).Fy(i + 1) * Cos(Alfa)
                     CarSoll(j).M1(i + 1) = CarSoll(j).M2(i) - CarAsta(j).Mz(i + 1)
-                    CarSoll(j).N1(i + 1) = CarSoll(j).N2(i) - (CarAsta(j).Fx(i + 1) * Cos(ToRad) + CarAsta(j).Fy(i + 1) * Sin(ToRad))
+                    CarSoll(j).N1(i + 1) = CarSoll(j).N2(i) - (CarAsta(j).Fx(i + 1) * Cos(Alfa) + CarAsta(j).Fy(i + 1) * Sin(Alfa))
                     Xi = CarSoll(j).x0(i)
                     V1i = CarSoll(j).V1(i + 1)
                 Next
             End If
         Next
     End Sub
-    Public Sub CarSoll___(ByVal DefTag As Boolean, _
+    Public Sub CarSoll_Old(ByVal DefTag As Boolean, _
                           ByVal TraRig As Integer, _
                           ByVal IZ As Integer, _
                           ByVal V() As String, _
@@ -100,12 +100,12 @@ Partial Module ProCom
                           ByRef V2() As Double, _
                           ByRef M2() As Double)
         Dim i As Integer, j As Integer, kk As Integer, nn As Integer, EsM(,) As Double, w As Integer
-        Dim q As Integer, D As Double, flo As Double, ToRad As Double, Ln As Integer
-        Dim rr As Integer, AxRig As Double, TxRig As Double, EsMR(,) As Double
-        Dim b2 As Double, a As Integer
+        Dim q As Integer, D As Double, SnAl As Double, CsAl As Double, Esito As Integer
+        Dim rr As Integer, TrRigSin As Double, TrRigDes As Double, EsMR(,) As Double
+        Dim a As Integer
         Dim EsMrot(6, 6) As Double
         Dim PUL(6, 1) As Double, PUG(6, 1) As Double, Pl(6, 1) As Double
-        Dim PWL(6, 1) As Double, em As Double
+        Dim PWL(6, 1) As Double
         ReDim EsM(6, 6), EsMR(6, 6)
         For nn = 1 To JZ
             a = NT(nn)
@@ -122,14 +122,14 @@ Partial Module ProCom
 
                 '--PARAMETRI DELL'ASTA GLOBALE
                 If TraRig <> 0 Then
-                    AxRig = TrRig(nn, 1)
-                    TxRig = TrRig(nn, 2)
+                    TrRigSin = TrRig(nn, 1)
+                    TrRigDes = TrRig(nn, 2)
                 End If
                 i = Estr(nn, 1)
                 j = Estr(nn, 2)
                 ' K is scaled by 1000 here and in AzIncLocale, and both calls must use the same
-                ' scale. AxRig and TxRig stay 0 when TraRig is 0.
-                Call MatAstaGlobale(TA(nn), DefTag, X(i), X(j), Y(i), Y(j), ZA(a), ZAT(a), ZI(a), K(nn) * 1000, B(nn), AxRig, TxRig, KrMol(nn, 1), KrMol(nn, 2), Easta(nn), Gasta(nn), D, flo, ToRad, EsM, EsMR)
+                ' scale. TrRigSin and TrRigDes stay 0 when TraRig is 0.
+                Call MatAstaGlobale(TA(nn), DefTag, X(i), X(j), Y(i), Y(j), ZA(a), ZAT(a), ZI(a), K(nn) * 1000, B(nn), TrRigSin, TrRigDes, KrMol(nn, 1), KrMol(nn, 2), Easta(nn), Gasta(nn), D, SnAl, CsAl, EsM, EsMR)
                 For rr = 1 To 6
                     If rr <= 3 Then
                         kk = N(i, rr)
@@ -144,26 +144,24 @@ Partial Module ProCom
                         PUG(rr, 1) = R(kk)
                     End If
                 Next
-                Call ProdottoMat(EsMR, PUG, PUL, Ln)
-                Call TrasponeMat(EsM, EsMrot, Ln)
-                Call ProdottoMat(EsMrot, PUL, Pl, Ln)
+                Call ProdottoMat(EsMR, PUG, PUL, Esito)
+                Call TrasponeMat(EsM, EsMrot, Esito)
+                Call ProdottoMat(EsMrot, PUL, Pl, Esito)
                 If P(nn, 1) <> 0 Or P(nn, 2) <> 0 Then
                     '----COMP. DELLE CAUSE ANELASTICHE FORZANTI figure piane
-                    If TA(nn) = "M1" Or TA(nn) = "M" Then em = Easta(nn) * ZI(a) / D / KrMol(nn, 1) Else em = 0
-                    If TA(nn) = "M2" Or TA(nn) = "M" Then b2 = Easta(nn) * ZI(a) / D / KrMol(nn, 2) Else b2 = 0
-                    Call AzIncLocale(P(nn, 1), P(nn, 2), TA(nn), B(nn), K(nn) * 1000, AxRig, TxRig, KrMol(nn, 1), KrMol(nn, 2), Easta(nn) * ZI(a), D, flo, ToRad, EsM, EsMrot, EsMR, PWL)
-                    Call SommaMat(PWL, Pl, Pl, Ln)
+                    Call AzIncLocale(P(nn, 1), P(nn, 2), TA(nn), B(nn), K(nn) * 1000, TrRigSin, TrRigDes, KrMol(nn, 1), KrMol(nn, 2), Easta(nn) * ZI(a), D, SnAl, CsAl, EsM, EsMrot, EsMR, PWL)
+                    Call SommaMat(PWL, Pl, Pl, Esito)
                 End If
                 If Fast(nn, 0, 0) > 0 Then
                     ' The action count is stored as a Double and rounded to the nearest integer.
                     ' Action q occupies row q, columns 1 to 4.
                     w = Int(Fast(nn, 0, 0) + 0.5)    'n°ro azioni forzanti
                     For q = 1 To w
-                        Call AzIncLocaleF(Fast(nn, q, 1), Fast(nn, q, 2), Fast(nn, q, 3), Fast(nn, q, 4), TA(nn), D, flo, ToRad, EsM, EsMrot, EsMR, PWL)
-                        Call SommaMat(PWL, Pl, Pl, Ln)
+                        Call AzIncLocaleF(Fast(nn, q, 1), Fast(nn, q, 2), Fast(nn, q, 3), Fast(nn, q, 4), TA(nn), D, SnAl, CsAl, EsM, EsMrot, EsMR, PWL)
+                        Call SommaMat(PWL, Pl, Pl, Esito)
                     Next
                 End If
-                Call ProdottoMat(EsM, Pl, PUL, Ln)
+                Call ProdottoMat(EsM, Pl, PUL, Esito)
                 '--COMPONENTI RISPOSTA totali nodi i-j
                 For rr = 1 To 3
                     ' Global end forces are subtracted, so F collects minus the sum of member end
@@ -314,8 +312,6 @@ Partial Module ProCom
             Next
         End If
         '--VALORE MASSIMO n ED 1a SCANSIONE PER INCOGNITE NODALI DEFORMATE DEL VETTORE SPOST. GLOB.
-        Dim Ntr1 As Integer
-        Ntr1 = Inc - Ntr
         Nlat = Inc
         '--SECONDA SCANSIONE PER INCOGNITE VINCOLARI E RIPETIZIONI
         If KZ <> 0 Then
@@ -362,21 +358,21 @@ Partial Module ProCom
         '--SEMIBANDA PER MATRICI  INCOGNITE   (VEDERE MIO ASA1)
         SB = 0
         For R = 1 To JZ
-            Dim Nma As Integer, Nmi As Integer, q As Integer, Nrot As Short, t As Short
-            ' Nma starts at NZ and can only fall, and Nmi starts at Nlat and can only rise. So Nma
-            ' ends as the smallest and Nmi as the largest unknown above Nlat at the member's two
-            ' end nodes. Unknowns up to Nlat play no part in the bandwidth.
-            Nma = NZ : Nmi = Nlat : Nrot = 2
+            Dim IncMin As Integer, IncMax As Integer, q As Integer, Nrot As Short, t As Short
+            ' IncMin starts at NZ and can only fall, and IncMax starts at Nlat and can only rise.
+            ' So IncMin ends as the smallest and IncMax as the largest unknown above Nlat at the
+            ' member's two end nodes. Unknowns up to Nlat play no part in the bandwidth.
+            IncMin = NZ : IncMax = Nlat : Nrot = 2
             For c = 1 To 3
                 For q = 1 To Nrot
                     t = N(Estr(R, q), c)
                     If t > Nlat Then
-                        If Nma > t Then Nma = t
-                        If Nmi < t Then Nmi = t
+                        If IncMin > t Then IncMin = t
+                        If IncMax < t Then IncMax = t
                     End If
                 Next
             Next
-            If Nmi > Nma And SB < Nmi - Nma Then SB = Nmi - Nma
+            If IncMax > IncMin And SB < IncMax - IncMin Then SB = IncMax - IncMin
         Next R
         ' The half-bandwidth counts the diagonal. For example, a member touching unknowns 12 to 17
         ' gives SB = 17 - 12 + 1 = 6. A member with one unknown or none above Nlat leaves SB

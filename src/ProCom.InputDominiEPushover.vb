@@ -255,7 +255,6 @@ Partial Module ProCom
                 MetVal = Val(PrelevaStringa(tInp, ER))
                 Call EcoDati(tEco, "'--- metodo per la valutazione delle accelerazioni: " & MetVal, ER <> 0)
 
-                MetVal = Int(MetVal)
                 ' A code above 10 is split, so 23 gives MetVal = 2 and MetBil = 3. Exactly 10 is
                 ' not split and then fails the range check below.
                 If MetVal > 10 Then

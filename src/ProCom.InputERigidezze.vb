@@ -134,10 +134,8 @@ Partial Module ProCom
     Public Sub InputSezioni(ByRef tInp As Testo, ByRef tEco As Testo,
                             MatZ%, LZ%, ByRef FS$(), ByRef ZB#(), ByRef ZH#(), ByRef ZA#(),
                             ByRef ZI#(), ByRef ZAT#(), ByRef Zsigla$(), ByRef Zmat%(), ByRef ER%)
-        Dim Lstr$
         For IL As Short = 1 To LZ
-            Lstr = PrelevaStringa(tInp, ER)
-            FS(IL) = UCase(Lstr)
+            FS(IL) = UCase(PrelevaStringa(tInp, ER))
             EcoDati(tEco, "'--- tipo di sezione " & IL & ":", ER <> 0)
             EcoDati(tEco, "'---    forma della sezione """ & FS(IL) & """", ER <> 0)
             If FS(IL) = "R" Then
@@ -278,15 +276,15 @@ Partial Module ProCom
     ''' <summary>
     ''' Intersects the load line through (N0, M0) with direction (DN, DM) and the polygon
     ''' M(0..nPun), N(0..nPun), so both arrays need nPun + 1 points. Crossings below N0 keep the
-    ''' largest N in NpSup, the others keep the smallest N in MpSup. Example: N0 = M0 = 0, DN = DM =
+    ''' largest N in Ninf, the others keep the smallest N in Nsup. Example: N0 = M0 = 0, DN = DM =
     ''' 1 and a side from (N 0, M 4) to (N 4, M 0) cross at N = 2, M = 2, giving MoltMax = 2.
     ''' </summary>
     Public Sub IntersecaDominioMN(nPun%, M!(), N!(), M0!, N0!, DM!, DN!,
                                   ByRef MoltMin!, ByRef MoltMax!, ByRef RhoM#)
-        Dim MpSup!, NpSup!, PenSeg!, PenCar!, Mint!, Nint!, Mcar!, VVV!
+        Dim Nsup!, Ninf!, PenSeg!, PenCar!, Minf!, Msup!, Mcar!, VVV!
         '--- Verifica del dominio resistente
-        MpSup = 1000000000
-        NpSup = -1000000000
+        Nsup = 1000000000
+        Ninf = -1000000000
         '--- Ricerca delle coordinate (M,N) dell'intersezione
         '--- del dominio resistente con la retta di carico
         If DN = 0 Then
@@ -308,18 +306,18 @@ Partial Module ProCom
                 If M0 - PenCar * N0 = M(I) - PenSeg * N(I) Then
                     '--- Retta di carico e segmento del dominio coincidenti
                     If N(I) < N0 Then
-                        NpSup = Math.Max(NpSup, N(I))
-                        Mint = M(I)
+                        Ninf = Math.Max(Ninf, N(I))
+                        Minf = M(I)
                     Else
-                        MpSup = Math.Min(MpSup, N(I))
-                        Nint = M(I)
+                        Nsup = Math.Min(Nsup, N(I))
+                        Msup = M(I)
                     End If
                     If N(I + 1) < N0 Then
-                        NpSup = Math.Max(NpSup, N(I + 1))
-                        Mint = M(I + 1)
+                        Ninf = Math.Max(Ninf, N(I + 1))
+                        Minf = M(I + 1)
                     Else
-                        MpSup = Math.Min(MpSup, N(I + 1))
-                        Nint = M(I + 1)
+                        Nsup = Math.Min(Nsup, N(I + 1))
+                        Msup = M(I + 1)
                     End If
                 End If
             Else
@@ -329,11 +327,11 @@ Partial Module ProCom
                 If VVV >= Math.Min(N(I), N(I + 1)) And VVV <= Math.Max(N(I), N(I + 1)) Then
                     Mcar = PenCar * (VVV - N0) + M0
                     If VVV < N0 Then
-                        NpSup = Math.Max(NpSup, VVV)
-                        Mint = Mcar
+                        Ninf = Math.Max(Ninf, VVV)
+                        Minf = Mcar
                     Else
-                        MpSup = Math.Min(MpSup, VVV)
-                        Nint = Mcar
+                        Nsup = Math.Min(Nsup, VVV)
+                        Msup = Mcar
                     End If
                 End If
             End If
@@ -342,11 +340,11 @@ Partial Module ProCom
         If DN <> 0 Then
             ' Multipliers are measured along DN, or along DM when DN is zero. A side of the line
             ' with no crossing keeps the ±1E9 start value, so its multiplier stays huge.
-            MoltMin = (NpSup - N0) / DN
-            MoltMax = (MpSup - N0) / DN
+            MoltMin = (Ninf - N0) / DN
+            MoltMax = (Nsup - N0) / DN
         ElseIf DM <> 0 Then
-            MoltMin = (Mint - M0) / DM
-            MoltMax = (Nint - M0) / DM
+            MoltMin = (Minf - M0) / DM
+            MoltMax = (Msup - M0) / DM
         Else
             MoltMin = -1000000000
             MoltMax = 1000000000

@@ -83,7 +83,6 @@ Partial Module ProCom
     Private Sub AssegnaDominio_estr(ByVal Dom As Integer, ByVal DatiR() As DatiResistenza, ByRef Res As Resistenza)
 
         Dim k As Short
-        Dim VetMiniN As String
         Dim NM As Short
 
         ' Dom = 0 disables every check on this end.
@@ -93,8 +92,7 @@ Partial Module ProCom
             Res.ChkV = False
             Res.MdaN = 0
         Else
-            VetMiniN = DatiR(Dom).TipoDom
-            Select Case VetMiniN
+            Select Case DatiR(Dom).TipoDom
                 Case Is = "MV"
                     Res.MRdN = DatiR(Dom).Dati(0)
                     Res.MRdP = DatiR(Dom).Dati(1)
@@ -170,12 +168,12 @@ Partial Module ProCom
 
     Public Sub AzIncLocale(ByVal PX As Double, ByVal PY As Double, ByVal TA As String, ByVal B As Double, ByVal Ki As Double, ByVal TrRigSin As Double, ByVal TrRigDes As Double, ByVal KrMol1 As Double, ByVal KrMol2 As Double, ByVal EI As Double, ByVal Lun As Double, ByVal SnAl As Double, ByVal CsAl As Double, ByRef Ld(,) As Double, ByRef LdT(,) As Double, ByRef Kg(,) As Double, ByRef S(,) As Double)
 
-        Dim Y As Integer
+        Dim Esito As Integer
         Dim Temp6x6(6, 6) As Double
         Dim FX As Double, FY As Double
         Dim m As Double
         Dim n As Double
-        Dim TrIsta As Short
+        Dim TipCer As Short
 
         ' Rotates the global load into member axes, giving FX along the member and FY across it.
         ' Example: at 90 degrees, FX = PY and FY = -PX.
@@ -187,8 +185,8 @@ Partial Module ProCom
             Case Is = "W", "WR"
                 ' Temp6x6 = LdT * Kg * Ld carries the stiffness into member axes for the Winkler
                 ' solution.
-                Call ProdottoMat(LdT, Kg, Temp6x6, Y)
-                Call ProdottoMat(Temp6x6, Ld, Temp6x6, Y)
+                Call ProdottoMat(LdT, Kg, Temp6x6, Esito)
+                Call ProdottoMat(Temp6x6, Ld, Temp6x6, Esito)
                 Call SlWnkQunif(FY, FX, Lun, Ki, B, Temp6x6, S)
             Case Is = "C1"
                 Call SlCerQunif(1, FY, FX, Lun, S)
@@ -198,13 +196,13 @@ Partial Module ProCom
                 Call SlCerQunif(3, FY, FX, Lun, S)
             Case Is = "M1", "M2", "M"
                 If TA = "M1" Then
-                    TrIsta = 1
+                    TipCer = 1
                 ElseIf TA = "M2" Then
-                    TrIsta = 2
+                    TipCer = 2
                 Else
-                    TrIsta = 3
+                    TipCer = 3
                 End If
-                Call SlMolQunif(TrIsta, FY, FX, Lun, KrMol1, KrMol2, EI, S)
+                Call SlMolQunif(TipCer, FY, FX, Lun, KrMol1, KrMol2, EI, S)
             Case Is = "TR"
                 ' Rigid end lengths are passed as fractions of the member length.
                 m = TrRigSin / Lun
@@ -412,8 +410,8 @@ Partial Module ProCom
         Dim J As Short
         Dim Area As Double
         Dim Keq As Double
-        Dim Milieu As Double
-        Dim AgAlVi As Double
+        Dim SmorzEq As Double
+        Dim Eta As Double
 
         Call LimitiVet(Dt, JZ)
         ReDim Vy(JZ), Dy(JZ), Mu(JZ)
@@ -424,10 +422,10 @@ Partial Module ProCom
             CalcoloAg_Bilin(2, J, Vb, Dt, Area, Vy(J), Dy(J), Keq)
             Mu(J) = (Dt(J) - Dt(0)) / Dy(J)
             ' Example: Mu = 1 gives 5 and a factor of 1. With T1 = 0.5 and Mu = 2, min(32.5, 6.65)
-            ' gives 8.32, so AgAlVi = 0.775.
-            Milieu = 5.0# + Min((65 * T1), 5.4 / T1 ^ 0.3) * (1 - 1 / Mu(J))
-            AgAlVi = (5.0# / Milieu) ^ 0.5
-            Ag(J) = Ag(J) / AgAlVi
+            ' gives 8.32, so Eta = 0.775.
+            SmorzEq = 5.0# + Min((65 * T1), 5.4 / T1 ^ 0.3) * (1 - 1 / Mu(J))
+            Eta = (5.0# / SmorzEq) ^ 0.5
+            Ag(J) = Ag(J) / Eta
         Next J
 
 
@@ -544,8 +542,6 @@ Partial Module ProCom
         Dim S1(6, 6) As Double
         Dim S2(6, 6) As Double
         Dim SC(6, 6) As Double
-        Dim TrigM As Double
-        Dim TrigV As Double
         Dim Ssg(6, 1) As Double
         Dim Sf(6, 1) As Double
         Dim Du(6, 1) As Double
@@ -615,21 +611,6 @@ Partial Module ProCom
             ProdottoMat(S2, Du, Sf, Esito)
 
             If P(J, 1) <> 0.0# Or P(J, 2) <> 0.0# Then
-                If TA(J) = "M1" Or TA(J) = "M" Then
-                    TrigM = Easta(J) * ZI(LJ) / Lun / KrMol(J, 1)
-                Else
-
-                    TrigM = 0.0#
-                End If
-
-
-                If TA(J) = "M2" Or TA(J) = "M" Then
-                    TrigV = Easta(J) * ZI(LJ) / Lun / KrMol(J, 2)
-                Else
-
-                    TrigV = 0.0#
-                End If
-
                 ' S2 holds the transpose of S1 at this point. Ssg comes back in member axes, like
                 ' Sf.
                 Call AzIncLocale(P(J, 1), P(J, 2), TA(J), B(J), K(J) * 1000, Rdi, Rdj, KrMol(J, 1), KrMol(J, 2), Easta(J) * ZI(LJ), Lun, SnAl, CsAl, S1, S2, SC, Ssg)
