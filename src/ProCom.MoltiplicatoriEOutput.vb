@@ -40,7 +40,7 @@ Partial Module ProCom
             ' Rapp compares NuN with NRdN and falls back to 1 when NRdN is zero. It only decides
             ' between TipoR 3 and 4.
             Rapp = If(Res1(Ji).NRdN <> 0, Res1(Ji).NuN / Res1(Ji).NRdN, 1)
-            Call Molf_AstePO_ChkMax(RhoM(Ji, 1), RhoV(Ji, 1), RhoN(Ji, 1), Rapp, RhoMax, TipoR)
+            Call MoltF_AstePO_ChkMax(RhoM(Ji, 1), RhoV(Ji, 1), RhoN(Ji, 1), Rapp, RhoMax, TipoR)
 
             Cer = If(Stato.Cer2(Ji) < 0, False, True)
             CrV = If(Stato.CrV2(Ji) < 0, False, True)
@@ -50,7 +50,7 @@ Partial Module ProCom
                              RhoM(Ji, 2), RhoV(Ji, 2), RhoN(Ji, 2))
 
             Rapp = If(Res2(Ji).NRdN <> 0, Res2(Ji).NuN / Res2(Ji).NRdN, 1)
-            Call Molf_AstePO_ChkMax(RhoM(Ji, 2), RhoV(Ji, 2), RhoN(Ji, 2), Rapp, RhoMax, TipoR)
+            Call MoltF_AstePO_ChkMax(RhoM(Ji, 2), RhoV(Ji, 2), RhoN(Ji, 2), Rapp, RhoMax, TipoR)
 
         Next Ji
 
@@ -64,14 +64,14 @@ Partial Module ProCom
     ''' TipoR records which ratio set RhoMax: 1 bending, 2 shear, 3 or 4 axial (4 when RappN &lt;
     ''' 1). Comparisons are strict and run in M, V, N order, so on a tie the earlier type is kept.
     ''' </summary>
-    Private Sub Molf_AstePO_ChkMax(ByVal RhoM As Double, ByVal RhoV As Double, ByVal RhoN As Double, _
+    Private Sub MoltF_AstePO_ChkMax(ByVal RhoM As Double, ByVal RhoV As Double, ByVal RhoN As Double, _
                                    ByVal RappN As Double, ByRef RhoMax As Double, ByRef TipoR As Int16)
 
         If RhoM > RhoMax Then RhoMax = RhoM : TipoR = 1
         If RhoV > RhoMax Then RhoMax = RhoV : TipoR = 2
         ' The trailing If is part of the Then branch, so TipoR changes only when RhoN sets the new
         ' maximum.
-        If RhoN > RhoMax Then TipoR = 3 : RhoMax = RhoN : If RappN < 1 Then TipoR = 4 Else TipoR = 3
+        If RhoN > RhoMax Then RhoMax = RhoN : If RappN < 1 Then TipoR = 4 Else TipoR = 3
 
     End Sub
 
@@ -127,10 +127,10 @@ Partial Module ProCom
                     Nv(JLimit - I) = Nv(I)
                 Next I
 
-                Dim Ysn, M2n As Single
+                Dim MoltMax, MoltMin As Single
                 ' The current point (M1, N1) and the increment direction (DM, DN) are checked
                 ' against the closed M–N polygon built above.
-                Call IntersecaDominioMN(JLimit, Mv, Nv, M1, N1, DM, DN, M2n, Ysn, RhoM)
+                Call IntersecaDominioMN(JLimit, Mv, Nv, M1, N1, DM, DN, MoltMin, MoltMax, RhoM)
             End If
         End If
 
@@ -184,7 +184,7 @@ Partial Module ProCom
         End If
 
         Dim J1, J2 As Int16
-        J1 = CInt(Len(Zsigla))
+        J1 = Len(Zsigla)
         If J1 = 0 Then Return "  ----  ----"
 
         If J1 < 12 Then
@@ -343,9 +343,9 @@ Partial Module ProCom
         End If
 
         For J1 = 1 To TelG.Aste
-            Jest1 = CInt(TelG.Estr(J1, 1))
-            Jest2 = CInt(TelG.Estr(J1, 2))
-            Jsez = CInt(TelG.NT(J1))
+            Jest1 = TelG.Estr(J1, 1)
+            Jest2 = TelG.Estr(J1, 2)
+            Jsez = TelG.NT(J1)
             If Not SezioneNulla(Jsez, SezCorr.A, SezCorr.I) Then
                 If Tel = 0 Then
                     stringa = "            "
@@ -430,9 +430,9 @@ Partial Module ProCom
             End If
 
             For J2 = 1 To TelG.Aste
-                Jest1 = CInt(TelG.Estr(J2, 1))
-                Jest2 = CInt(TelG.Estr(J2, 2))
-                Jsez = CInt(TelG.NT(J2))
+                Jest1 = TelG.Estr(J2, 1)
+                Jest2 = TelG.Estr(J2, 2)
+                Jsez = TelG.NT(J2)
                 If Not SezioneNulla(Jsez, SezCorr.A, SezCorr.I) Then
                     If Tel = 0 Then
                         stringa = "            "

@@ -6,7 +6,7 @@ Partial Module ProCom
     ''' </summary>
     Sub OutputExcel_Pilastri(ByRef Txt As Testo, ByVal Intest As Boolean, ByVal Tel As Short, ByVal TelR As TelaioRet, ByVal SezCorr As Sezioni)
 
-        Dim NumCampi As Short = TelR.Pilastri
+        Dim NumPil As Short = TelR.Pilastri
         Dim Piani As Short = TelR.Piani
         Dim NCond As Short = TelR.nCar
         Dim A As Short
@@ -20,7 +20,7 @@ Partial Module ProCom
             For A = 1 To NCond : E &= NumFormat("  CondCar ##", A) : Next
             AggiungiRiga(Txt, E)
         End If
-        For Pilast = 1 To NumCampi
+        For Pilast = 1 To NumPil
             NPil = TelR.NP(Pilast)
             ' Floors are written from the top floor down.
             For Piano = Piani To 1 Step -1
@@ -51,7 +51,7 @@ Partial Module ProCom
 
     Sub OutputExcel_Rigidezze(ByRef Txt As Testo, ByVal Intest As Boolean, ByVal Tel As Short, ByVal TelR As TelaioRet, ByVal SezCorr As Sezioni)
 
-        Dim NumCampi As Short = TelR.Pilastri
+        Dim NumPil As Short = TelR.Pilastri
         Dim Piani As Short = TelR.Piani
         Dim NCond As Short = TelR.nCar
         Dim A As Short
@@ -64,7 +64,7 @@ Partial Module ProCom
             For A = 1 To NCond : C &= NumFormat("  CondCar ##", A) : Next
             AggiungiRiga(Txt, C)
         End If
-        For Pilast = 1 To NumCampi
+        For Pilast = 1 To NumPil
             NPil = TelR.NP(Pilast)
             For Piano = Piani To 1 Step -1
                 NSez = TelR.NR(Pilast, Piano)
@@ -94,10 +94,10 @@ Partial Module ProCom
         Dim CondPrinc0, CondPrinc90 As Short
         Dim ModPrinc0 As Short = 0
         Dim ModPrinc90 As Short = 0
-        Dim Fa, Cond, NumMod, ND, Mod0 As Short
+        Dim Modo, Cond, NumPiani, ND, Piano As Short
         Dim A0, B0, C0, D0 As String
 
-        NumMod = TelS.PSZ
+        NumPiani = TelS.PSZ
         ND = TelG.nCar
         For Cond = 1 To ND
             ' Load cases with TipoAna = 2 are flagged MoAn here, so this routine changes TelS.Car.
@@ -106,14 +106,14 @@ Partial Module ProCom
             If TelS.Car(Cond).TipoAna = 2 Then
                 TelS.Car(Cond).MoAn = True
                 ' CondMaxMod is the case with the most modes. Its periods fill the T column for
-                ' every mode Fa up to ModMax, so they can be read for each such Fa.
+                ' every mode Modo up to ModMax, so they can be read for each such Modo.
                 If TelS.Car(Cond).nMod > ModMax Then
                     ModMax = TelS.Car(Cond).nMod
                     CondMaxMod = Cond
                 End If
                 ' The principal modes come from the cases at 0 and 90 degrees. If several cases
                 ' share an angle, the last one wins. If none exists, ModPrinc stays 0 and no
-                ' "princ" mark is printed, because Fa starts at 1.
+                ' "princ" mark is printed, because Modo starts at 1.
                 If TelS.Car(Cond).AngSisma = 0 Then
                     CondPrinc0 = Cond
                     ModPrinc0 = TelS.FMod(CondPrinc0).ModPrinc
@@ -135,40 +135,40 @@ Partial Module ProCom
             A0 &= NumFormat("  CondCar ##", Cond)
         Next
         AggiungiRiga(Txt, A0)
-        ' Levels run from NumMod down to 1, so the top level is written first.
-        For Mod0 = NumMod To 1 Step -1
+        ' Levels run from NumPiani down to 1, so the top level is written first.
+        For Piano = NumPiani To 1 Step -1
             A0 = "         Spa"
-            B0 = A0 & NumFormat("                                 ###          Vx", Mod0)
-            C0 = A0 & NumFormat("                                 ###          Vy", Mod0)
-            D0 = A0 & NumFormat("                                 ###         Rot", Mod0)
+            B0 = A0 & NumFormat("                                 ###          Vx", Piano)
+            C0 = A0 & NumFormat("                                 ###          Vy", Piano)
+            D0 = A0 & NumFormat("                                 ###         Rot", Piano)
             For Cond = 1 To ND
                 If TelS.Car(Cond).MoAn Then
                     B0 &= "            "
                     C0 &= "            "
                     D0 &= "            "
                 Else
-                    ' Rs holds three blocks of NumMod entries each: Vx, then Vy, then Rot. For
-                    ' example, with NumMod = 4 and Mod0 = 2, the indices are 2, 6 and 10. Values
+                    ' Rs holds three blocks of NumPiani entries each: Vx, then Vy, then Rot. For
+                    ' example, with NumPiani = 4 and Piano = 2, the indices are 2, 6 and 10. Values
                     ' are scaled by 1000.
-                    B0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Mod0) * 1000)
-                    C0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Mod0 + NumMod) * 1000)
-                    D0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Mod0 + 2 * NumMod) * 1000)
+                    B0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Piano) * 1000)
+                    C0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Piano + NumPiani) * 1000)
+                    D0 &= NumFormat("  ######.###", TelS.Ris(Cond).Rs(Piano + 2 * NumPiani) * 1000)
                 End If
             Next
             AggiungiRiga(Txt, B0)
             AggiungiRiga(Txt, C0)
             AggiungiRiga(Txt, D0)
         Next
-        For Fa = 1 To ModMax
-            A0 = NumFormat("         Spa         ###", Fa)
+        For Modo = 1 To ModMax
+            A0 = NumFormat("         Spa         ###", Modo)
             B0 = A0 & "                               T [s]"
             C0 = A0 & "                            Mmod [%]"
             For Cond = 1 To ND
-                ' Cases with fewer than Fa modes, and non-modal cases, get a blank 12-character
+                ' Cases with fewer than Modo modes, and non-modal cases, get a blank 12-character
                 ' cell. This keeps the columns aligned.
-                If TelS.Car(Cond).MoAn And TelS.Car(Cond).nMod >= Fa Then
-                    B0 &= NumFormat("  #####.####", TelS.FMod(Cond).T(Fa))
-                    C0 &= NumFormat("  ######.###", TelS.FMod(Cond).MasMod(Fa))
+                If TelS.Car(Cond).MoAn And TelS.Car(Cond).nMod >= Modo Then
+                    B0 &= NumFormat("  #####.####", TelS.FMod(Cond).T(Modo))
+                    C0 &= NumFormat("  ######.###", TelS.FMod(Cond).MasMod(Modo))
                 Else
                     B0 &= "            "
                     C0 &= "            "
@@ -176,28 +176,28 @@ Partial Module ProCom
             Next
             AggiungiRiga(Txt, B0)
             AggiungiRiga(Txt, C0)
-            For Mod0 = NumMod To 1 Step -1
-                ' Only the first row of each mode (Mod0 = NumMod) carries the period and the
+            For Piano = NumPiani To 1 Step -1
+                ' Only the first row of each mode (Piano = NumPiani) carries the period and the
                 ' principal-direction marks. The other levels are padded to the same width.
-                If Mod0 = NumMod Then
-                    B0 = A0 & NumFormat("     ###.###", TelS.FMod(CondMaxMod).T(Fa))
-                    If Fa = ModPrinc0 Then C0 = A0 & "     princ x" Else C0 = A0 & "            "
-                    If Fa = ModPrinc90 Then D0 = A0 & "     princ y" Else D0 = A0 & "            "
+                If Piano = NumPiani Then
+                    B0 = A0 & NumFormat("     ###.###", TelS.FMod(CondMaxMod).T(Modo))
+                    If Modo = ModPrinc0 Then C0 = A0 & "     princ x" Else C0 = A0 & "            "
+                    If Modo = ModPrinc90 Then D0 = A0 & "     princ y" Else D0 = A0 & "            "
                 Else
                     B0 = A0 & "            "
                     C0 = A0 & "            "
                     D0 = A0 & "            "
                 End If
-                B0 &= NumFormat("         ###          Vx", Mod0)
-                C0 &= NumFormat("         ###          Vy", Mod0)
-                D0 &= NumFormat("         ###         Rot", Mod0)
+                B0 &= NumFormat("         ###          Vx", Piano)
+                C0 &= NumFormat("         ###          Vy", Piano)
+                D0 &= NumFormat("         ###         Rot", Piano)
                 For Cond = 1 To ND
-                    If TelS.Car(Cond).MoAn And TelS.Car(Cond).nMod >= Fa Then
+                    If TelS.Car(Cond).MoAn And TelS.Car(Cond).nMod >= Modo Then
                         ' Mode shapes use exponent format, because their magnitudes can vary
                         ' widely between modes.
-                        B0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Mod0, Fa) * 1000)
-                        C0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Mod0 + NumMod, Fa) * 1000)
-                        D0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Mod0 + 2 * NumMod, Fa) * 1000)
+                        B0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Piano, Modo) * 1000)
+                        C0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Piano + NumPiani, Modo) * 1000)
+                        D0 &= NumFormat("  ##.###^^^^", TelS.FMod(Cond).Rs(Piano + 2 * NumPiani, Modo) * 1000)
                     Else
                         B0 &= "            "
                         C0 &= "            "
@@ -215,7 +215,7 @@ Partial Module ProCom
     Sub OutputExcel_SpoNod(ByRef Txt As Testo, ByVal Intest As Boolean, ByVal Tel As Short, ByVal TelG As TelaioGen)
 
         Dim NNodi, Nodo, ND, Cond As Short
-        Dim A0, B0, C0, D0 As String
+        Dim RigaVy, B0, RigaVx, RigaRot As String
 
         NNodi = TelG.Nodi
         ND = TelG.nCar
@@ -227,61 +227,59 @@ Partial Module ProCom
             Next
             AggiungiRiga(Txt, B0)
         End If
-        ' The rows for each node are written in the order vx, vy, rot, whatever the variable names
-        ' suggest.
         For Nodo = 1 To NNodi
             If Tel = 0 Then B0 = "            " Else B0 = NumFormat("         ###", Tel)
-            C0 = B0 & NumFormat("                                 ###          vx", Nodo)
-            A0 = B0 & NumFormat("                                 ###          vy", Nodo)
-            D0 = B0 & NumFormat("                                 ###         rot", Nodo)
+            RigaVx = B0 & NumFormat("                                 ###          vx", Nodo)
+            RigaVy = B0 & NumFormat("                                 ###          vy", Nodo)
+            RigaRot = B0 & NumFormat("                                 ###         rot", Nodo)
             For Cond = 1 To ND
-                C0 &= NumFormat("  ######.###", TelG.Ris(Cond).vx(Nodo))
-                A0 &= NumFormat("  ######.###", TelG.Ris(Cond).vy(Nodo))
-                D0 &= NumFormat("  ######.###", TelG.Ris(Cond).rot(Nodo))
+                RigaVx &= NumFormat("  ######.###", TelG.Ris(Cond).vx(Nodo))
+                RigaVy &= NumFormat("  ######.###", TelG.Ris(Cond).vy(Nodo))
+                RigaRot &= NumFormat("  ######.###", TelG.Ris(Cond).rot(Nodo))
             Next
-            AggiungiRiga(Txt, C0)
-            AggiungiRiga(Txt, A0)
-            AggiungiRiga(Txt, D0)
+            AggiungiRiga(Txt, RigaVx)
+            AggiungiRiga(Txt, RigaVy)
+            AggiungiRiga(Txt, RigaRot)
         Next
 
     End Sub
 
     ''' <summary>
-    ''' Each pushover analysis Pass writes to its own Txt(Pass), so Txt needs entries 1 to nPO. When
+    ''' Each pushover analysis ip writes to its own Txt(ip), so Txt needs entries 1 to nPO. When
     ''' Intest is set, every file gets its own header.
     ''' </summary>
     Sub OutputExcel_SpoNodPO(ByRef Txt() As Testo, ByVal Intest As Boolean, ByVal Tel As Short, ByVal TelG As TelaioGen)
 
-        Dim NNodi, Nodo, ND, Pass, Cond, NumPass As Short
-        Dim A0, B0, C0, D0 As String
+        Dim NNodi, Nodo, ND, ip, Passo, NumPass As Short
+        Dim RigaVy, B0, RigaVx, RigaRot As String
 
         NNodi = TelG.Nodi
         ND = TelG.nPO
-        For Pass = 1 To ND
+        For ip = 1 To ND
             ' NumPass is filled from Dt and used as the last step index. Step 0 is included, so
             ' there are NumPass + 1 step columns.
-            LimitiVet(TelG.PO(Pass).Dt, NumPass)
+            LimitiVet(TelG.PO(ip).Dt, NumPass)
             If Intest Then
                 If Tel = 0 Then B0 = "            " Else B0 = "      Telaio"
                 B0 &= "                                Nodo            "
-                For Cond = 0 To NumPass
-                    B0 &= NumFormat("   Passo ###", Cond)
+                For Passo = 0 To NumPass
+                    B0 &= NumFormat("   Passo ###", Passo)
                 Next
-                AggiungiRiga(Txt(Pass), B0)
+                AggiungiRiga(Txt(ip), B0)
             End If
             For Nodo = 1 To NNodi
                 If Tel = 0 Then B0 = "            " Else B0 = NumFormat("         ###", Tel)
-                C0 = B0 & NumFormat("                                 ###          vx", Nodo)
-                A0 = B0 & NumFormat("                                 ###          vy", Nodo)
-                D0 = B0 & NumFormat("                                 ###         rot", Nodo)
-                For Cond = 0 To NumPass
-                    C0 &= NumFormat("  #####.####", TelG.PO(Pass).Ris(Cond).vx(Nodo))
-                    A0 &= NumFormat("  #####.####", TelG.PO(Pass).Ris(Cond).vy(Nodo))
-                    D0 &= NumFormat("  #####.####", TelG.PO(Pass).Ris(Cond).rot(Nodo))
+                RigaVx = B0 & NumFormat("                                 ###          vx", Nodo)
+                RigaVy = B0 & NumFormat("                                 ###          vy", Nodo)
+                RigaRot = B0 & NumFormat("                                 ###         rot", Nodo)
+                For Passo = 0 To NumPass
+                    RigaVx &= NumFormat("  #####.####", TelG.PO(ip).Ris(Passo).vx(Nodo))
+                    RigaVy &= NumFormat("  #####.####", TelG.PO(ip).Ris(Passo).vy(Nodo))
+                    RigaRot &= NumFormat("  #####.####", TelG.PO(ip).Ris(Passo).rot(Nodo))
                 Next
-                AggiungiRiga(Txt(Pass), C0)
-                AggiungiRiga(Txt(Pass), A0)
-                AggiungiRiga(Txt(Pass), D0)
+                AggiungiRiga(Txt(ip), RigaVx)
+                AggiungiRiga(Txt(ip), RigaVy)
+                AggiungiRiga(Txt(ip), RigaRot)
             Next
         Next
 
@@ -316,39 +314,39 @@ Partial Module ProCom
 
     Sub OutputExcel_SpoTravPO(ByRef Txt() As Testo, ByVal Intest As Boolean, ByVal Tel As Short, ByVal TelG As TelaioGen)
 
-        Dim NTr, ND, Trav, Pass, Cond, NumPass As Short
-        Dim A0, B0, C0, D0, E0 As String
+        Dim NTr, ND, Trav, ip, Passo, NumPass As Short
+        Dim RigaSpAs, B0, RigaSpRe, RigaFPia, RigaVPia As String
 
         NTr = TelG.Ntr
         ND = TelG.nPO
-        For Pass = 1 To ND
-            LimitiVet(TelG.PO(Pass).Dt, NumPass)
+        For ip = 1 To ND
+            LimitiVet(TelG.PO(ip).Dt, NumPass)
             If Intest Then
                 If Tel = 0 Then B0 = "            " Else B0 = "      Telaio"
                 B0 &= "                            Traverso            "
-                For Cond = 0 To NumPass
-                    B0 &= NumFormat("   Passo ###", Cond)
+                For Passo = 0 To NumPass
+                    B0 &= NumFormat("   Passo ###", Passo)
                 Next
-                AggiungiRiga(Txt(Pass), B0)
+                AggiungiRiga(Txt(ip), B0)
             End If
             For Trav = NTr To 1 Step -1
                 If Tel = 0 Then B0 = "            " Else B0 = NumFormat("         ###", Tel)
-                A0 = B0 & NumFormat("                                 ###        SpAs", Trav)
-                C0 = B0 & NumFormat("                                 ###        SpRe", Trav)
-                D0 = B0 & NumFormat("                                 ###        Fpia", Trav)
-                E0 = B0 & NumFormat("                                 ###        Vpia", Trav)
-                For Cond = 0 To NumPass
-                    A0 &= NumFormat("  ######.###", TelG.PO(Pass).Ris(Cond).SpAs(Trav) * 1000)
-                    C0 &= NumFormat("  ######.###", TelG.PO(Pass).Ris(Cond).SpRe(Trav) * 1000)
+                RigaSpAs = B0 & NumFormat("                                 ###        SpAs", Trav)
+                RigaSpRe = B0 & NumFormat("                                 ###        SpRe", Trav)
+                RigaFPia = B0 & NumFormat("                                 ###        Fpia", Trav)
+                RigaVPia = B0 & NumFormat("                                 ###        Vpia", Trav)
+                For Passo = 0 To NumPass
+                    RigaSpAs &= NumFormat("  ######.###", TelG.PO(ip).Ris(Passo).SpAs(Trav) * 1000)
+                    RigaSpRe &= NumFormat("  ######.###", TelG.PO(ip).Ris(Passo).SpRe(Trav) * 1000)
                     ' ForPia and TagPia are written unscaled, while SpAs and SpRe above are
                     ' multiplied by 1000.
-                    D0 &= NumFormat("  ######.###", TelG.PO(Pass).Ris(Cond).ForPia(Trav))
-                    E0 &= NumFormat("  ######.###", TelG.PO(Pass).Ris(Cond).TagPia(Trav))
+                    RigaFPia &= NumFormat("  ######.###", TelG.PO(ip).Ris(Passo).ForPia(Trav))
+                    RigaVPia &= NumFormat("  ######.###", TelG.PO(ip).Ris(Passo).TagPia(Trav))
                 Next
-                AggiungiRiga(Txt(Pass), A0)
-                AggiungiRiga(Txt(Pass), C0)
-                AggiungiRiga(Txt(Pass), D0)
-                AggiungiRiga(Txt(Pass), E0)
+                AggiungiRiga(Txt(ip), RigaSpAs)
+                AggiungiRiga(Txt(ip), RigaSpRe)
+                AggiungiRiga(Txt(ip), RigaFPia)
+                AggiungiRiga(Txt(ip), RigaVPia)
             Next
         Next
 

@@ -11,8 +11,7 @@ Partial Module ProCom
         Dim q(6, 6), qT(6, 6), K0(6, 6) As Double
         Dim FT0(6, 1), F0(6, 1) As Double
         Dim J, I1, I2, I3, UU, UU1, ErMat As Integer
-        Dim L, R1, T, Trinc, Brettx As Double
-        Dim ej, ek As Double
+        Dim L, SnAl, CsAl, TrRigSin, TrRigDes As Double
         'inizializzazioni e azzeramenti
         Matrix.AzzeraVet(R)
 
@@ -38,8 +37,8 @@ Partial Module ProCom
                 'in coordinate locali
                 I1 = Estr(UU, 1)
                 I2 = Estr(UU, 2)
-                ' Calcolo L, R1 (i cos e sen della inclinazione) e T (angolo di inclinazione) dell'asta e la matrice q
-                Asta.Geometria(X(I1), X(I2), Y(I1), Y(I2), L, R1, T, q)
+                ' Calcolo L, SnAl (seno della inclinazione), CsAl (coseno della inclinazione) dell'asta e la matrice q
+                Asta.Geometria(X(I1), X(I2), Y(I1), Y(I2), L, SnAl, CsAl, q)
                 '---------------------
                 'I RIGIDI NON COMPAIONO-> NEL VETTORE RIDOTTO DEI TERMINI NOTI NON SERVE LA SOTTOSTRUTTURAZIONE
                 '-----------------
@@ -64,20 +63,12 @@ Partial Module ProCom
                 ' With TraRig zero these keep their initial value of zero, so no rigid end lengths
                 ' reach AzIncLocale.
                 If TraRig <> 0 Then
-                    Trinc = TrRig(UU, 1)
-                    Brettx = TrRig(UU, 2)
-                End If
-                If TA(UU) = "M1" Or TA(UU) = "M" Then
-                    ej = Easta(UU) * ZI(NT(UU)) / L / KrMol(UU, 1)
-                Else : ej = 0.0#
-                End If
-                If TA(UU) = "M2" Or TA(UU) = "M" Then
-                    ek = Easta(UU) * ZI(NT(UU)) / L / KrMol(UU, 2)
-                Else : ek = 0.0#
+                    TrRigSin = TrRig(UU, 1)
+                    TrRigDes = TrRig(UU, 2)
                 End If
                 'FT0= forze di incastro perfetto
-                AzIncLocale(P(UU, 1), P(UU, 2), TA(UU), B(UU), K(UU) * 1000.0#, Trinc, Brettx,
-                            KrMol(UU, 1), KrMol(UU, 2), Easta(UU) * ZI(NT(UU)), L, R1, T, q, qT, K0, FT0)
+                AzIncLocale(P(UU, 1), P(UU, 2), TA(UU), B(UU), K(UU) * 1000.0#, TrRigSin, TrRigDes,
+                            KrMol(UU, 1), KrMol(UU, 2), Easta(UU) * ZI(NT(UU)), L, SnAl, CsAl, q, qT, K0, FT0)
                 ' q turns the local fixed-end forces FT0 into global components before they are
                 ' added to the global vector R.
                 Matrix.ProdottoMat(q, FT0, F0, ErMat)
@@ -102,12 +93,12 @@ Partial Module ProCom
                 'carichi con trapezio + parabola
                 I1 = Estr(UU, 1)
                 I2 = Estr(UU, 2)
-                Asta.Geometria(X(I1), X(I2), Y(I1), Y(I2), L, R1, T, q)
+                Asta.Geometria(X(I1), X(I2), Y(I1), Y(I2), L, SnAl, CsAl, q)
                 ' Fast(UU,0,0) holds the number of extra loads on the member, and rows 1 to that
                 ' number hold four parameters each.
                 For UU1 = 1 To Fast(UU, 0, 0)
                     AzIncLocaleF(Fast(UU, UU1, 1), Fast(UU, UU1, 2), Fast(UU, UU1, 3), Fast(UU, UU1, 4),
-                                 TA(UU), L, R1, T, q, qT, K0, FT0)
+                                 TA(UU), L, SnAl, CsAl, q, qT, K0, FT0)
                     Matrix.ProdottoMat(q, FT0, F0, ErMat)
                     'Adatta le forze aggiuntive
                     For J = 1 To 6
@@ -184,7 +175,7 @@ Partial Module ProCom
         ' LimM limite momento, LimV limite di taglio, LimN limite di sforzo normale
         ' (true= crisi, false=verifica soddisfatta)
 
-        Dim Mm!, Dd!
+        Dim DN!, DM!
         Dim I1 As Integer
         Dim I2 As Short
 
@@ -209,13 +200,13 @@ Partial Module ProCom
                         ' An N1 equal to a tabulated value closes the segment that ends there,
                         ' so the last tabulated value is checked too.
                         If N1 <= Res.DatiMN(0, I2) Then
-                            Mm = N1 - Res.DatiMN(0, I2 - 1)
-                            ' Example: points (N 0, M 100) and (N 50, M 150) with N1 = 20 give Dd
+                            DN = N1 - Res.DatiMN(0, I2 - 1)
+                            ' Example: points (N 0, M 100) and (N 50, M 150) with N1 = 20 give DM
                             ' = 50*20/50 = 20, so the limit is 120.
-                            Dd = (Res.DatiMN(1, I2) - Res.DatiMN(1, I2 - 1)) * Mm / (Res.DatiMN(0, I2) - Res.DatiMN(0, I2 - 1))
+                            DM = (Res.DatiMN(1, I2) - Res.DatiMN(1, I2 - 1)) * DN / (Res.DatiMN(0, I2) - Res.DatiMN(0, I2 - 1))
                             ' The absolute value applies the same resisting moment to both signs
                             ' of M1.
-                            If Math.Abs(M1) > Res.DatiMN(1, I2 - 1) + Dd Then LimM = True
+                            If Math.Abs(M1) > Res.DatiMN(1, I2 - 1) + DM Then LimM = True
                             Exit For
                         End If
                     Next I2
@@ -255,7 +246,7 @@ Partial Module ProCom
         ' KTT,KTA,KAA: matrici di rigidezza
 
 
-        Dim i, j, k As Integer '  local int
+        Dim i, j, k As Integer
 
         For k = 1 To IZ Step 1
             For j = 1 To 3 Step 1

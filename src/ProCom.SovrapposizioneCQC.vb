@@ -8,7 +8,7 @@ Partial Module ProCom
     ''' ModPrinc must index an entry of RMod.
     ''' </summary>
     Function SovrapposizioneCQC(RMod() As RisultatiGen, IZ As Integer, JZ As Integer, NL As Integer, NG As Integer, NZ As Integer, nMod As Integer, ModPrinc As Integer, Rgrec(,) As Double) As RisultatiGen
-        Dim R, r1 As RisultatiGen
+        Dim R As RisultatiGen
         ReDim R.vx(IZ)
         ReDim R.vy(IZ)
         ReDim R.rot(IZ)
@@ -31,23 +31,6 @@ Partial Module ProCom
         ReDim R.R(NZ)
         ReDim R.SpAs(NL)
         ReDim R.SpRe(NL)
-        ReDim r1.vx(IZ)
-        ReDim r1.vy(IZ)
-        ReDim r1.rot(IZ)
-        ReDim r1.AzSquil(IZ, 3)
-        ReDim r1.ForPia(NG)
-        ReDim r1.M1(JZ)
-        ReDim r1.M2(JZ)
-        ReDim r1.V1(JZ)
-        ReDim r1.V2(JZ)
-        ReDim r1.N1(JZ)
-        ReDim r1.N2(JZ)
-        ReDim r1.fi1(JZ)
-        ReDim r1.fi2(JZ)
-        ReDim r1.Delta(JZ)
-        ReDim r1.R(NZ)
-        ReDim r1.SpAs(NL)
-        ReDim r1.SpRe(NL)
         ' The counters are Int16, so an IZ, JZ, NL, NG, NZ or nMod above 32767 raises an overflow.
         Dim nT As Int16, i As Int16, j As Int16, k As Short, h As Short, m As Int16, n As Int16
         ' Node loops start at 1, so entry 0 of the node arrays stays at its default.

@@ -22,20 +22,14 @@ Partial Module ProCom
         ReDim Ris.TagPia(NG), Ris.M1(JZ), Ris.M2(JZ), Ris.V1(JZ), Ris.V2(JZ), Ris.N1(JZ), Ris.N2(JZ), Ris.CarSoll(JZ)
         ReDim Ris.RigTrasl(JZ), Ris.fi1(JZ), Ris.fi2(JZ), Ris.Delta(JZ), Ris.R(NZ), Ris.SpAs(NL), Ris.SpRe(NL)
 
-        Dim Ris2 As New Definizioni.RisultatiGen
-        ReDim Ris2.vx(IZ), Ris2.vy(IZ), Ris2.rot(IZ), Ris2.AzSquil(IZ, 3), Ris2.ForPia(NG), Ris2.M1(JZ), Ris2.M2(JZ), Ris2.V1(JZ), Ris2.V2(JZ)
-        ReDim Ris2.N1(JZ), Ris2.N2(JZ), Ris2.fi1(JZ), Ris2.fi2(JZ), Ris2.Delta(JZ), Ris2.R(NZ), Ris2.SpAs(NL), Ris2.SpRe(NL)
-
         ' Short counters overflow past 32767, so IZ, JZ, NG, NZ, NL and nMod must stay within that
         ' range. The conversion of IZ below throws OverflowException otherwise.
         Dim i, j, k, l As Short
 
-        Dim iz1 As Short = IZ
-
         ' Node results start at index 1, so index 0 of vx, vy, rot and the three action arrays
         ' stays at zero. Only columns 1 to 3 of the second dimension are combined, and column 0
         ' stays at zero.
-        For i = 1 To iz1
+        For i = 1 To IZ
             Ris.vx(i) = 0.0
             Ris.vy(i) = 0.0
             Ris.rot(i) = 0.0
